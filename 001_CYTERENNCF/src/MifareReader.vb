@@ -148,7 +148,7 @@ Public Class MifareReader
         m_bSelSector = &HFFS
         m_bAuthenticate = False
 
-        If Query(&H22, Me.SwapValue(iSerialNumber)) Then
+        If Query(CByte(&H22), Me.SwapValue(iSerialNumber)) Then
             m_iSelCardSN = iSerialNumber
             GetReplyValue(iResult)
         End If
