@@ -1355,6 +1355,7 @@ Public Class GNetPlus
         End Get
         Set(ByVal [Value] As HandshakeConstants)
             m_oSerialPort.Handshake = CType(Value, Handshake)
+            m_iHandshaking = Value
         End Set
     End Property
 
