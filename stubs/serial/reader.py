@@ -18,9 +18,9 @@ Control lines on standard input, each answered with "ok" on standard output once
   drop [N]        answer none of the next N commands (default 1)
   remove / insert take the card out of the field / bring it back (event frames in auto mode)
   key             the reader's key is pressed (event frame 0x4B)
-  quit            end
+  quit            end (without control lines, for example with </dev/null, it runs until killed)
 """
-import datetime, os, select, sys, tty
+import datetime, os, select, signal, sys, tty
 
 SOH, STX, CR, ACK, NAK, EVN = 0x01, 0x02, 0x0D, 0x06, 0x15, 0x12
 # GNetErrorConstants codes used here
@@ -421,16 +421,21 @@ def main():
     if os.path.lexists(link):
         os.remove(link)
     os.symlink(os.ttyname(slave), link)
+    signal.signal(signal.SIGTERM, lambda *_: sys.exit(0))
     reader = Reader(master, package, address)
     print('ready', flush=True)
+    inputs = [master, sys.stdin]
     try:
         while True:
-            ready, _, _ = select.select([master, sys.stdin], [], [])
+            ready, _, _ = select.select(inputs, [], [])
             if master in ready:
                 reader.feed(os.read(master, 4096))
             if sys.stdin in ready:
                 line = sys.stdin.readline()
-                if not line or not reader.control(line):
+                if not line:
+                    inputs.remove(sys.stdin)  # no more control lines: answer until ended
+                    continue
+                if not reader.control(line):
                     break
                 print('ok', flush=True)
     finally:

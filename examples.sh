@@ -1,0 +1,9 @@
+#!/bin/bash
+# Runs the example of each library with its stand-ins (after ./test.sh has built everything).
+set -e
+cd "$(dirname "$0")"
+
+echo "== CYTERENNCF (MifareReader on the reader stand-in at COM7:)"
+python3 stubs/serial/reader.py COM7: </dev/null & sleep 1
+LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a mono examples/CYTERENNCF.Example/bin/Debug/net48/CYTERENNCF.Example.exe COM7
+kill $!
