@@ -7,3 +7,6 @@ echo "== CYTERENNCF (MifareReader on the reader stand-in at COM7:)"
 python3 stubs/serial/reader.py COM7: </dev/null & sleep 1
 LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a mono examples/CYTERENNCF.Example/bin/Debug/net48/CYTERENNCF.Example.exe COM7
 kill $!
+
+echo "== CYTERENNCFNetwork (modHPiPAQ on the coredll and utility library stand-ins)"
+LD_LIBRARY_PATH="$PWD/stubs/network" mono examples/CYTERENNCFNetwork.Example/bin/Debug/net48/CYTERENNCFNetwork.Example.exe

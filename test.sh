@@ -3,5 +3,8 @@
 set -e
 cd "$(dirname "$0")"
 gcc -shared -fPIC -O2 -o stubs/serial/libptyshim.so stubs/serial/ptyshim.c -ldl
+for lib in coredll ipaqutil; do
+    gcc -shared -fPIC -O2 -o stubs/network/lib$lib.so stubs/network/$lib.c -ldl
+done
 dotnet build CYTEREN.slnx -nologo -v q -clp:ErrorsOnly
-LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a dotnet test CYTEREN.slnx --no-build -nologo
+LD_LIBRARY_PATH="$PWD/stubs/network" LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a dotnet test CYTEREN.slnx --no-build -nologo
