@@ -10,3 +10,6 @@ kill $!
 
 echo "== CYTERENNCFNetwork (modHPiPAQ on the coredll and utility library stand-ins)"
 LD_LIBRARY_PATH="$PWD/stubs/network" mono examples/CYTERENNCFNetwork.Example/bin/Debug/net48/CYTERENNCFNetwork.Example.exe
+
+echo "== VELVEVO (the binding on the stand-in SDK library)"
+LD_LIBRARY_PATH="$PWD/stubs/velvevo" mono examples/VELVEVO.Example/bin/Debug/net48/VELVEVO.Example.exe

@@ -6,5 +6,6 @@ gcc -shared -fPIC -O2 -o stubs/serial/libptyshim.so stubs/serial/ptyshim.c -ldl
 for lib in coredll ipaqutil; do
     gcc -shared -fPIC -O2 -o stubs/network/lib$lib.so stubs/network/$lib.c -ldl
 done
+gcc -shared -fPIC -O2 -fvisibility=hidden -o stubs/velvevo/libVELVEVO.so stubs/velvevo/velvevo.c
 dotnet build CYTEREN.slnx -nologo -v q -clp:ErrorsOnly
-LD_LIBRARY_PATH="$PWD/stubs/network" LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a dotnet test CYTEREN.slnx --no-build -nologo
+LD_LIBRARY_PATH="$PWD/stubs/network:$PWD/stubs/velvevo" LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a dotnet test CYTEREN.slnx --no-build -nologo

@@ -1,0 +1,712 @@
+/* Stand-in for the maker's reader SDK, VELVEVO.dll (a Windows DLL that drives the reader): the
+ * public entry points that the binding in 004_VELVEVO declares, built as libVELVEVO.so, which
+ * Mono finds for DllImport("VELVEVO.dll") on LD_LIBRARY_PATH. No radio and no crypto: a plain
+ * model of one reader with one card of each kind in its field (a MIFARE One memory of 64 sectors
+ * of 4 blocks, Ultralight pages, an ISO15693 tag, SR176 and SRIX4K chips, an ISO14443-4 card).
+ * Keypad keys come from the environment variable VELVEVO_KEYS, read at KbStart; button presses
+ * from VELVEVO_BUTTON (one character a press), read at the first ButtonCheck.
+ * Results are VELVEVO_RESULT codes; byte arrays are the caller's, sized as VELVEVO.cs says. */
+#include <stdint.h>
+#include <stdlib.h>
+#include <string.h>
+
+enum {
+    LRSUCCESS = 0, LRNOCARD = 3, LRPARAM = 5, LRACCESS = 6, LRWRITE = 8, LRINCR = 9, LRDECR = 10,
+    LRPURSE = 14, LRNOFILE = 18, LRNOTOPEN = 17, LRNOKBDCHAR = 32, LRCRDNOTOPEN = 250
+};
+#define EXPORT __attribute__((visibility("default")))
+#define BLOCKS 256
+#define BLOCK_LEN 16
+#define KEY_LEN 6
+
+/* ----- the reader */
+static const uint8_t reader_serial[8] = {'V', 'V', '0', '0', '0', '0', '0', '1'};
+static const uint8_t firmware[4] = {2, 1, 0, 0x0A};
+static uint8_t device_state, antenna_select, antenna_switch = 1, working_type = 0x41;
+static uint8_t default_keys[16][KEY_LEN];
+static char keys[64];
+static int keys_len, kb_on, button_presses = -1;
+static uint8_t answer[256];
+static int answer_len;
+
+/* ----- the cards */
+static const uint8_t mifare_uid[4] = {0x4D, 0x3C, 0x2B, 0x1A};
+static uint8_t mifare[BLOCKS][BLOCK_LEN];
+static uint8_t ultralight[16][4];
+static int model_ready, card_open;
+
+static struct {
+    uint8_t uid[8], dsfid, afi, block[64][4], locked[64], afi_locked, dsfid_locked, password[4];
+    int quiet;
+    uint8_t auto_afi, auto_mask_len, auto_mask[8];
+} tag = {{0xE0, 0x07, 0x00, 0x00, 0x12, 0x34, 0x56, 0x78}, 0, 0, {{0}}, {0}, 0, 0, {0, 0, 0, 0}, 0, 0, 0, {0}};
+
+static uint8_t sr176[16][2], sr176_locked[16], srix4k[128][4];
+static const uint8_t srix4k_uid[8] = {0x01, 0x02, 0x03, 0x04, 0x05, 0x06, 0x33, 0xD0};
+static const uint8_t st_chip_id[4] = {0x5A, 0x00, 0x00, 0x00};
+static int st_selected, iso14443_4_active;
+
+static void model_init(void)
+{
+    int b, i;
+    if (model_ready)
+        return;
+    model_ready = 1;
+    memset(default_keys, 0xFF, sizeof default_keys);
+    memcpy(mifare[0], mifare_uid, 4);
+    mifare[0][4] = mifare_uid[0] ^ mifare_uid[1] ^ mifare_uid[2] ^ mifare_uid[3];
+    for (b = 3; b < BLOCKS; b += 4) {
+        static const uint8_t access[4] = {0xFF, 0x07, 0x80, 0x69};
+        memset(mifare[b], 0xFF, BLOCK_LEN);
+        memcpy(mifare[b] + 6, access, 4);
+    }
+    memcpy(ultralight[0], mifare_uid, 4);
+    for (i = 0; i < 64; i++)
+        tag.block[i][0] = (uint8_t)i;
+}
+
+static void keep_answer(const uint8_t *data, int len, uint8_t *grl)
+{
+    memcpy(answer, data, len);
+    answer_len = len;
+    *grl = (uint8_t)len;
+}
+
+/* ----- MIFARE One: keys, blocks, value blocks */
+static int trailer_of(int block) { return block | 3; }
+
+static int mifare_open_sector(int key_type, int use_default, int default_index, int block, const uint8_t *key)
+{
+    const uint8_t *trailer;
+    model_init();
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    if (block < 0 || block >= BLOCKS || key_type > 1 || default_index > 15)
+        return LRPARAM;
+    if (use_default)
+        key = default_keys[default_index];
+    trailer = mifare[trailer_of(block)];
+    return memcmp(key, key_type ? trailer + 10 : trailer, KEY_LEN) ? LRACCESS : LRSUCCESS;
+}
+
+static int read_value(int block, uint32_t *value)
+{
+    const uint8_t *b = mifare[block];
+    int i;
+    for (i = 0; i < 4; i++)
+        if (b[i] != b[i + 8] || (uint8_t)~b[i] != b[i + 4])
+            return LRPURSE;
+    if ((uint8_t)~b[12] != b[13] || (uint8_t)~b[14] != b[15])
+        return LRPURSE;
+    memcpy(value, b, 4);
+    return LRSUCCESS;
+}
+
+static void write_value(int block, uint32_t value)
+{
+    uint8_t *b = mifare[block];
+    int i;
+    memcpy(b, &value, 4);
+    memcpy(b + 8, &value, 4);
+    for (i = 0; i < 4; i++)
+        b[i + 4] = (uint8_t)~b[i];
+    b[12] = b[14] = (uint8_t)block;
+    b[13] = b[15] = (uint8_t)~block;
+}
+
+static int data_block(int block) { return block != 0 && (block & 3) != 3; }
+
+EXPORT int VELVEVO_OpenCard(uint8_t port, uint8_t auto_find, uint8_t *uid, uint8_t *atqa, uint8_t *sak)
+{
+    model_init();
+    card_open = 1;
+    uid[0] = 4;
+    memcpy(uid + 1, mifare_uid, 4);
+    atqa[0] = 2, atqa[1] = 0x04, atqa[2] = 0x00;
+    sak[0] = 1, sak[1] = 0x08;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_CloseCard(uint8_t port)
+{
+    card_open = 0;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_GetUID(uint8_t port, uint8_t *uid)
+{
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    uid[0] = 4;
+    memcpy(uid + 1, mifare_uid, 4);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ReadMifareOneBlock(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t block, const uint8_t *key, uint8_t *data)
+{
+    int r = mifare_open_sector(key_type, use_default, index, block, key);
+    if (r == LRSUCCESS)
+        memcpy(data, mifare[block], BLOCK_LEN);
+    return r;
+}
+
+EXPORT int VELVEVO_ReadMifareOneSector(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t sector, const uint8_t *key, uint8_t *data)
+{
+    int r = sector >= BLOCKS / 4 ? LRPARAM : mifare_open_sector(key_type, use_default, index, sector * 4, key);
+    if (r == LRSUCCESS)
+        memcpy(data, mifare[sector * 4], 4 * BLOCK_LEN);
+    return r;
+}
+
+EXPORT int VELVEVO_WriteMifareOneBlock(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t block, const uint8_t *key, const uint8_t *data)
+{
+    int r = mifare_open_sector(key_type, use_default, index, block, key);
+    if (r == LRSUCCESS && block == 0)
+        r = LRWRITE;
+    if (r == LRSUCCESS)
+        memcpy(mifare[block], data, BLOCK_LEN);
+    return r;
+}
+
+EXPORT int VELVEVO_PurseInit(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t block, const uint8_t *key, const uint32_t *value)
+{
+    int r = data_block(block) ? mifare_open_sector(key_type, use_default, index, block, key) : LRPARAM;
+    if (r == LRSUCCESS)
+        write_value(block, *value);
+    return r;
+}
+
+EXPORT int VELVEVO_PurseRead(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t block, const uint8_t *key, uint32_t *value)
+{
+    int r = data_block(block) ? mifare_open_sector(key_type, use_default, index, block, key) : LRPARAM;
+    return r == LRSUCCESS ? read_value(block, value) : r;
+}
+
+static int purse_change(int key_type, int use_default, int index, int block, const uint8_t *key, int64_t change)
+{
+    uint32_t value;
+    int r = data_block(block) ? mifare_open_sector(key_type, use_default, index, block, key) : LRPARAM;
+    if (r == LRSUCCESS)
+        r = read_value(block, &value);
+    if (r != LRSUCCESS)
+        return r;
+    if ((int64_t)value + change < 0)
+        return LRDECR;
+    if ((int64_t)value + change > UINT32_MAX)
+        return LRINCR;
+    write_value(block, (uint32_t)(value + change));
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_PurseInc(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t block, const uint8_t *key, const uint32_t *amount)
+{
+    return purse_change(key_type, use_default, index, block, key, *amount);
+}
+
+EXPORT int VELVEVO_PurseDec(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t block, const uint8_t *key, const uint32_t *amount)
+{
+    return purse_change(key_type, use_default, index, block, key, -(int64_t)*amount);
+}
+
+EXPORT int VELVEVO_PurseBackup(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t src, uint8_t dest, const uint8_t *key)
+{
+    uint32_t value;
+    int r = data_block(src) && data_block(dest) && src / 4 == dest / 4
+        ? mifare_open_sector(key_type, use_default, index, src, key) : LRPARAM;
+    if (r == LRSUCCESS)
+        r = read_value(src, &value);
+    if (r == LRSUCCESS)
+        write_value(dest, value);
+    return r;
+}
+
+EXPORT int VELVEVO_KeyChange(uint8_t port, int key_type, int use_default, uint8_t index, uint8_t sector, const uint8_t *key, const uint8_t *data)
+{
+    int r = sector >= BLOCKS / 4 ? LRPARAM : mifare_open_sector(key_type, use_default, index, sector * 4, key);
+    if (r == LRSUCCESS)
+        memcpy(mifare[sector * 4 + 3], data, BLOCK_LEN);
+    return r;
+}
+
+EXPORT int VELVEVO_WriteDefaultKey(uint8_t port, uint8_t index, const uint8_t *key)
+{
+    model_init();
+    if (index > 15)
+        return LRPARAM;
+    memcpy(default_keys[index], key, KEY_LEN);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ReadUltraLight(uint8_t port, uint8_t page, uint8_t *data)
+{
+    int i;
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    if (page >= 16)
+        return LRPARAM;
+    for (i = 0; i < 4; i++)
+        memcpy(data + i * 4, ultralight[(page + i) % 16], 4);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_WriteUltraLight(uint8_t port, uint8_t page, const uint8_t *data)
+{
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    if (page < 2 || page >= 16)
+        return LRPARAM;
+    memcpy(ultralight[page], data, 4);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_MifareAutoRequest4Antennas(uint8_t port, uint8_t *grl)
+{
+    uint8_t found[7] = {antenna_switch, 0x04, 0x00};
+    if (!antenna_switch)
+        return LRNOCARD;
+    memcpy(found + 3, mifare_uid, 4);
+    keep_answer(found, sizeof found, grl);
+    return LRSUCCESS;
+}
+
+/* ----- reader control */
+EXPORT int VELVEVO_ReaderInfo(uint8_t port, uint8_t *serial, uint8_t *fw)
+{
+    memcpy(serial, reader_serial, sizeof reader_serial);
+    memcpy(fw, firmware, sizeof firmware);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_DeviceControl(uint8_t port, int type)
+{
+    device_state = (uint8_t)type;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_DeviceBlinkControl(uint8_t port, int type, uint8_t red, uint8_t green, uint8_t yellow, uint8_t sound)
+{
+    device_state = (uint8_t)type;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_AntennaControl(uint8_t port, int select)
+{
+    if (select & ~(0x01 | 0x08 | 0x10))
+        return LRPARAM;
+    antenna_select = (uint8_t)select;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_AntennaAmount(uint8_t port, uint8_t antennas)
+{
+    if (antennas & ~0x0F)
+        return LRPARAM;
+    antenna_switch = antennas;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ReadModuleType(uint8_t port, int *type)
+{
+    *type = 3; /* MODULE_TYPE_RC632 */
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_WorkingType(uint8_t port, int type)
+{
+    if (type != 0x41 && type != 0x42 && type != 0x31 && type != 0x73)
+        return LRPARAM;
+    working_type = (uint8_t)type;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ButtonCheck(uint8_t port, uint8_t *status)
+{
+    if (button_presses < 0) {
+        const char *presses = getenv("VELVEVO_BUTTON");
+        button_presses = presses ? (int)strlen(presses) : 0;
+    }
+    *status = button_presses > 0 ? 0x00 : 0x01;
+    if (button_presses > 0)
+        button_presses--;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_KbStart(uint8_t port)
+{
+    const char *queued = getenv("VELVEVO_KEYS");
+    kb_on = 1;
+    keys_len = 0;
+    if (queued) {
+        keys_len = (int)strlen(queued) < (int)sizeof keys ? (int)strlen(queued) : (int)sizeof keys;
+        memcpy(keys, queued, keys_len);
+    }
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_KbStop(uint8_t port)
+{
+    kb_on = 0;
+    return LRSUCCESS;
+}
+
+/* pu8Kb: the number of keys, then the keys, at most KB_LEN bytes in all. */
+EXPORT int VELVEVO_KbRead(uint8_t port, uint8_t *kb)
+{
+    int n;
+    if (!kb_on)
+        return LRNOTOPEN;
+    n = keys_len < 7 ? keys_len : 7;
+    kb[0] = (uint8_t)n;
+    if (!n)
+        return LRNOKBDCHAR;
+    memcpy(kb + 1, keys, n);
+    memmove(keys, keys + n, keys_len - n);
+    keys_len -= n;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_GetReturnData(uint8_t port, uint8_t index)
+{
+    return index < answer_len ? answer[index] : 0;
+}
+
+/* Copies the kept answer from byte u8Indx on into pu8Data at u8Offset. */
+EXPORT int VELVEVO_GetReturnDataArray(uint8_t port, uint8_t index, uint8_t offset, uint8_t *data)
+{
+    if (index >= answer_len)
+        return LRPARAM;
+    memcpy(data + offset, answer + index, answer_len - index);
+    return LRSUCCESS;
+}
+
+/* ----- ISO15693 tag. Flag bit 0x10 addresses the tag by its UID. */
+static int tag_reached(int flag, const uint8_t *uid)
+{
+    model_init();
+    if (flag & 0x10)
+        return memcmp(uid, tag.uid, 8) ? LRNOCARD : LRSUCCESS;
+    return tag.quiet ? LRNOCARD : LRSUCCESS;
+}
+
+static int mask_matches(int afi, int mask_len, const uint8_t *mask)
+{
+    int bit;
+    if (afi && afi != tag.afi)
+        return 0;
+    for (bit = 0; bit < mask_len && bit < 64; bit++)
+        if (((mask[bit / 8] ^ tag.uid[bit / 8]) >> (bit % 8)) & 1)
+            return 0;
+    return 1;
+}
+
+EXPORT int VELVEVO_ISO15693Inventory(uint8_t port, uint8_t flag, uint8_t afi, uint8_t mask_len, const uint8_t *mask, uint8_t *dsfid, uint8_t *uid)
+{
+    if (tag_reached(0, NULL) != LRSUCCESS || !mask_matches(afi, mask_len, mask))
+        return LRNOCARD;
+    *dsfid = tag.dsfid;
+    uid[0] = 8;
+    memcpy(uid + 1, tag.uid, 8);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ISO15693StayQuiet(uint8_t port, uint8_t flag, const uint8_t *uid)
+{
+    int r = tag_reached(flag | 0x10, uid);
+    if (r == LRSUCCESS)
+        tag.quiet = 1;
+    return r;
+}
+
+EXPORT int VELVEVO_ISO15693Select(uint8_t port, uint8_t flag, const uint8_t *uid)
+{
+    int r = tag_reached(flag | 0x10, uid);
+    if (r == LRSUCCESS)
+        tag.quiet = 0;
+    return r;
+}
+
+EXPORT int VELVEVO_ISO15693Reset2Ready(uint8_t port, uint8_t flag, const uint8_t *uid)
+{
+    return VELVEVO_ISO15693Select(port, flag, uid);
+}
+
+EXPORT int VELVEVO_ISO15693Read(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t start, uint8_t count, uint8_t *data)
+{
+    int r = tag_reached(flag, uid);
+    if (r == LRSUCCESS && start + count > 64)
+        r = LRPARAM;
+    if (r == LRSUCCESS)
+        memcpy(data, tag.block[start], count * 4);
+    return r;
+}
+
+EXPORT int VELVEVO_ISO15693Write(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t block, const uint8_t *data)
+{
+    int r = tag_reached(flag, uid);
+    if (r == LRSUCCESS && block >= 64)
+        r = LRPARAM;
+    if (r == LRSUCCESS && tag.locked[block])
+        r = LRWRITE;
+    if (r == LRSUCCESS)
+        memcpy(tag.block[block], data, 4);
+    return r;
+}
+
+EXPORT int VELVEVO_ISO15693LockBlock(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t block)
+{
+    int r = tag_reached(flag, uid);
+    if (r == LRSUCCESS && block >= 64)
+        r = LRPARAM;
+    if (r == LRSUCCESS)
+        tag.locked[block] = 1;
+    return r;
+}
+
+static int write_locked_byte(int flag, const uint8_t *uid, uint8_t *field, uint8_t *locked, int value, int lock)
+{
+    int r = tag_reached(flag, uid);
+    if (r == LRSUCCESS && *locked)
+        r = LRWRITE;
+    if (r == LRSUCCESS && lock)
+        *locked = 1;
+    else if (r == LRSUCCESS)
+        *field = (uint8_t)value;
+    return r;
+}
+
+EXPORT int VELVEVO_ISO15693WriteAfi(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t afi)
+{
+    return write_locked_byte(flag, uid, &tag.afi, &tag.afi_locked, afi, 0);
+}
+
+EXPORT int VELVEVO_ISO15693LockAfi(uint8_t port, uint8_t flag, const uint8_t *uid)
+{
+    return write_locked_byte(flag, uid, &tag.afi, &tag.afi_locked, 0, 1);
+}
+
+EXPORT int VELVEVO_ISO15693WriteDsfid(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t dsfid)
+{
+    return write_locked_byte(flag, uid, &tag.dsfid, &tag.dsfid_locked, dsfid, 0);
+}
+
+EXPORT int VELVEVO_ISO15693LockDsfid(uint8_t port, uint8_t flag, const uint8_t *uid)
+{
+    return write_locked_byte(flag, uid, &tag.dsfid, &tag.dsfid_locked, 0, 1);
+}
+
+/* ISO15693_SYSINF_LEN bytes: info flags, UID, DSFID, AFI, blocks - 1, block size - 1, IC reference. */
+EXPORT int VELVEVO_ISO15693GetSysInf(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t *info)
+{
+    int r = tag_reached(flag, uid);
+    if (r != LRSUCCESS)
+        return r;
+    info[0] = 0x0F;
+    memcpy(info + 1, tag.uid, 8);
+    info[9] = tag.dsfid, info[10] = tag.afi, info[11] = 63, info[12] = 3, info[13] = 0x01;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ISO15693GetBlockSecurity(uint8_t port, uint8_t flag, const uint8_t *uid, uint8_t start, uint8_t count, uint8_t *security)
+{
+    int r = tag_reached(flag, uid);
+    if (r == LRSUCCESS && start + count > 64)
+        r = LRPARAM;
+    if (r == LRSUCCESS)
+        memcpy(security, tag.locked + start, count);
+    return r;
+}
+
+EXPORT int VELVEVO_ISO15693AutoInventoryParam(uint8_t port, uint8_t flag, uint8_t afi, uint8_t mask_len, const uint8_t *mask)
+{
+    if (mask_len > 64)
+        return LRPARAM;
+    tag.auto_afi = afi;
+    tag.auto_mask_len = mask_len;
+    memcpy(tag.auto_mask, mask, (mask_len + 7) / 8);
+    return LRSUCCESS;
+}
+
+/* The answer kept: for each antenna switched on that sees the tag, the antenna bit and the UID. */
+EXPORT int VELVEVO_ISO15693AutoInventory4Antennas(uint8_t port, uint8_t *grl)
+{
+    uint8_t found[36];
+    int n = 0, antenna;
+    model_init();
+    if (tag.quiet || !mask_matches(tag.auto_afi, tag.auto_mask_len, tag.auto_mask))
+        return LRNOCARD;
+    for (antenna = 1; antenna <= 8; antenna <<= 1) {
+        if (antenna_switch & antenna) {
+            found[n++] = (uint8_t)antenna;
+            memcpy(found + n, tag.uid, 8);
+            n += 8;
+        }
+    }
+    if (!n)
+        return LRNOCARD;
+    keep_answer(found, n, grl);
+    return LRSUCCESS;
+}
+
+/* ----- TI forms of the ISO15693 calls, on the same tag, with its 4-byte password. */
+EXPORT int TI_ISO15693Inventory(uint8_t port, uint8_t afi, uint8_t mask_len, const uint8_t *mask, uint8_t *dsfid, uint8_t *uid)
+{
+    uint8_t with_len[9];
+    int r = VELVEVO_ISO15693Inventory(port, 0, afi, mask_len, mask, dsfid, with_len);
+    if (r == LRSUCCESS)
+        memcpy(uid, with_len + 1, 8);
+    return r;
+}
+
+EXPORT int TI_ISO15693StayQuiet(uint8_t port)
+{
+    return VELVEVO_ISO15693StayQuiet(port, 0, tag.uid);
+}
+
+EXPORT int TI_ISO15693Read(uint8_t port, uint8_t start, uint8_t count, uint8_t *data)
+{
+    return VELVEVO_ISO15693Read(port, 0x10, tag.uid, start, count, data);
+}
+
+EXPORT int TI_ISO15693Write(uint8_t port, uint8_t block, const uint8_t *data)
+{
+    return VELVEVO_ISO15693Write(port, 0x10, tag.uid, block, data);
+}
+
+EXPORT int TI_ISO15693LockBlock(uint8_t port, uint8_t block)
+{
+    return VELVEVO_ISO15693LockBlock(port, 0x10, tag.uid, block);
+}
+
+EXPORT int TI_ISO15693Kill(uint8_t port, const uint8_t *password)
+{
+    model_init();
+    if (memcmp(password, tag.password, 4))
+        return LRACCESS;
+    memset(tag.uid, 0, 8); /* a killed tag answers no more */
+    tag.quiet = 1;
+    return LRSUCCESS;
+}
+
+/* Writes the 4 bytes pcu8NewCardPassword into the block, once the tag's password is given. */
+EXPORT int TI_ISO15693WriteSingleBlockPwd(uint8_t port, const uint8_t *password, uint8_t block, const uint8_t *data)
+{
+    model_init();
+    if (memcmp(password, tag.password, 4))
+        return LRACCESS;
+    return TI_ISO15693Write(port, block, data);
+}
+
+/* ----- ISO14443-4 cards. The card answers a COS command with its data and 90 00. */
+EXPORT int VELVEVO_ISO14443A4Reset(uint8_t port, uint8_t *grl)
+{
+    uint8_t info[7] = {0};
+    memcpy(info, mifare_uid, 4);
+    info[4] = 0x04, info[5] = 0x00, info[6] = 0x20; /* ATQA, SAK: ISO14443-4 */
+    iso14443_4_active = 1;
+    keep_answer(info, sizeof info, grl);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ISO14443B4Reset(uint8_t port, int find_type, uint8_t slot, uint8_t afi, uint8_t *grl)
+{
+    uint8_t atqb[12] = {0x50, 0x4D, 0x3C, 0x2B, 0x1A, 0x00, 0x00, 0x00, 0x00, 0x00, 0x71, 0x71};
+    if (find_type == 1 && afi && afi != atqb[5])
+        return LRNOCARD;
+    iso14443_4_active = 1;
+    keep_answer(atqb, sizeof atqb, grl);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_ISO14443AB4COS(uint8_t port, const uint8_t *cmd, uint8_t len, uint8_t *grl)
+{
+    uint8_t reply[258];
+    int n = len > 5 ? len - 5 : 0; /* the data after CLA, INS, P1, P2 and Lc */
+    if (!iso14443_4_active)
+        return LRNOCARD;
+    if (len < 4)
+        return LRPARAM;
+    memcpy(reply, cmd + 5, n);
+    reply[n] = 0x90;
+    reply[n + 1] = 0x00;
+    keep_answer(reply, n + 2, grl);
+    return LRSUCCESS;
+}
+
+/* ----- ST chips: SR176 (2-byte blocks, lockable) and SRIX4K (4-byte blocks), after STCardSelect. */
+EXPORT int VELVEVO_STCardSelect(uint8_t port, uint8_t *id)
+{
+    memcpy(id, st_chip_id, 4);
+    st_selected = 1;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_STCardIntoDeactive(uint8_t port)
+{
+    st_selected = 0;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_SR176ReadBlock(uint8_t port, uint8_t block, uint8_t *data)
+{
+    if (!st_selected)
+        return LRNOCARD;
+    if (block >= 16)
+        return LRPARAM;
+    memcpy(data, sr176[block], 2);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_SR176WriteBlock(uint8_t port, uint8_t block, const uint8_t *data)
+{
+    if (!st_selected)
+        return LRNOCARD;
+    if (block >= 16)
+        return LRPARAM;
+    if (sr176_locked[block])
+        return LRWRITE;
+    memcpy(sr176[block], data, 2);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_SR176LockBlock(uint8_t port, uint8_t block)
+{
+    if (!st_selected)
+        return LRNOCARD;
+    if (block >= 16)
+        return LRPARAM;
+    sr176_locked[block] = 1;
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_SRIX4KReadBlock(uint8_t port, uint8_t block, uint8_t *data)
+{
+    if (!st_selected)
+        return LRNOCARD;
+    if (block >= 128)
+        return LRPARAM;
+    memcpy(data, srix4k[block], 4);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_SRIX4KWriteBlock(uint8_t port, uint8_t block, const uint8_t *data)
+{
+    if (!st_selected)
+        return LRNOCARD;
+    if (block >= 128)
+        return LRPARAM;
+    memcpy(srix4k[block], data, 4);
+    return LRSUCCESS;
+}
+
+EXPORT int VELVEVO_SRIX4KAuth(uint8_t port, const uint8_t *auth)
+{
+    return st_selected ? LRSUCCESS : LRNOCARD;
+}
+
+EXPORT int VELVEVO_SRIX4KReadUID(uint8_t port, uint8_t *uid)
+{
+    if (!st_selected)
+        return LRNOCARD;
+    memcpy(uid, srix4k_uid, 8);
+    return LRSUCCESS;
+}
