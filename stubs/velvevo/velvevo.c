@@ -12,7 +12,8 @@
 
 enum {
     LRSUCCESS = 0, LRNOCARD = 3, LRPARAM = 5, LRACCESS = 6, LRWRITE = 8, LRINCR = 9, LRDECR = 10,
-    LRPURSE = 14, LRNOFILE = 18, LRNOTOPEN = 17, LRNOKBDCHAR = 32, LRCRDNOTOPEN = 250
+    LRPURSE = 14, LRNOTOPEN = 17, LRNOFILE = 18, LRCREATE = 23, LRUNFORMAT = 30, LRNOKBDCHAR = 32,
+    LRCRDNOTOPEN = 250
 };
 #define EXPORT __attribute__((visibility("default")))
 #define BLOCKS 256
@@ -710,3 +711,447 @@ EXPORT int VELVEVO_SRIX4KReadUID(uint8_t port, uint8_t *uid)
     memcpy(uid, srix4k_uid, 8);
     return LRSUCCESS;
 }
+
+/* ----- RDINTv2: card files and purses by MAID, in the same MIFARE One memory.
+ * A formatted card has an application directory: sector 0 (blocks 1 and 2, after two header
+ * bytes) holds a MAID (code, cluster) for each of sectors 1 to 15, sector 16 (blocks 64 to 66)
+ * one for each of sectors 17 to 39; a free sector's entry is 00 00. The GPB C1 in sector 0's
+ * trailer marks the card formatted. A file is the data blocks (three a sector) of the sectors
+ * whose entry is its MAID, in order. The reader's key file (LoadKeyFile, password "0000") holds
+ * the card keys: FF FF FF FF FF FF for the directory and for the files. */
+typedef struct { uint8_t code, cluster; } maid_t;
+
+static const uint16_t key_file_password[] = {'0', '0', '0', '0', 0};
+static const uint8_t file_key[KEY_LEN] = {0xFF, 0xFF, 0xFF, 0xFF, 0xFF, 0xFF};
+static int key_file_loaded;
+
+static uint8_t *dir_entry(int sector)
+{
+    int offset, base;
+    if (sector >= 1 && sector <= 15)
+        offset = 2 + (sector - 1) * 2, base = 1;
+    else if (sector >= 17 && sector <= 39)
+        offset = 2 + (sector - 17) * 2, base = 64;
+    else
+        return NULL;
+    return &mifare[base + offset / 16][offset % 16];
+}
+
+static int formatted(void) { return mifare[3][9] == 0xC1; }
+
+static int maid_is(int sector, const maid_t *maid)
+{
+    const uint8_t *e = dir_entry(sector);
+    return e && (maid ? e[0] == maid->code && e[1] == maid->cluster : !e[0] && !e[1]);
+}
+
+static int key_opens(int key_type, const uint8_t *key, int sector)
+{
+    const uint8_t *trailer = mifare[sector * 4 + 3];
+    return !memcmp(key, key_type ? trailer + 10 : trailer, KEY_LEN);
+}
+
+/* The n-th block of a file, or -1. */
+static int file_block(const maid_t *maid, int n)
+{
+    int sector;
+    for (sector = 1; sector <= 39 && n >= 0; sector++) {
+        if (maid_is(sector, maid)) {
+            if (n < 3)
+                return sector * 4 + n;
+            n -= 3;
+        }
+    }
+    return -1;
+}
+
+/* A call on files: card open, card formatted, the directory key and (with a MAID) the file's. */
+static int files_ready(int mad_type, const uint8_t *mad_key, int key_type, const uint8_t *key, const maid_t *maid)
+{
+    int sector, found = 0;
+    model_init();
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    if (!formatted())
+        return LRUNFORMAT;
+    if (!mad_key || !key_opens(mad_type, mad_key, 0))
+        return LRACCESS;
+    for (sector = 1; maid && sector <= 39; sector++) {
+        if (maid_is(sector, maid)) {
+            found = 1;
+            if (!key || !key_opens(key_type, key, sector))
+                return LRACCESS;
+        }
+    }
+    return maid && !found ? LRNOFILE : LRSUCCESS;
+}
+
+static const uint8_t *loaded_key(void) { return key_file_loaded ? file_key : NULL; }
+
+static int move_blocks(int write, int (*block_of)(const maid_t *, int), const maid_t *maid, int start, int count, uint8_t *data, uint8_t *moved)
+{
+    int i, block;
+    *moved = 0;
+    for (i = 0; i < count; i++) {
+        block = block_of(maid, start + i);
+        if (block < 0 || (write && !data_block(block)))
+            break;
+        if (write)
+            memcpy(mifare[block], data + i * BLOCK_LEN, BLOCK_LEN);
+        else
+            memcpy(data + i * BLOCK_LEN, mifare[block], BLOCK_LEN);
+        (*moved)++;
+    }
+    return *moved || !count ? LRSUCCESS : (write ? LRWRITE : LRPARAM);
+}
+
+static int card_block(const maid_t *maid, int n) { return n < BLOCKS ? n : -1; }
+
+/* A block of the card that lies in one of the MAID's sectors. */
+static int maid_block(const maid_t *maid, int n)
+{
+    return n < BLOCKS && data_block(n) && maid_is(n / 4, maid) ? n : -1;
+}
+
+static int keys_for_blocks(int key_type, const uint8_t *key, int start, int count)
+{
+    int block;
+    model_init();
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    if (!key)
+        return LRACCESS;
+    for (block = start; block < start + count && block < BLOCKS; block++)
+        if (!key_opens(key_type, key, block / 4))
+            return LRACCESS;
+    return LRSUCCESS;
+}
+
+static int purse_by(int (*block_of)(const maid_t *, int), const maid_t *maid, int n, int64_t change, uint32_t *value)
+{
+    int block = block_of(maid, n), r;
+    uint32_t current;
+    if (block < 0)
+        return LRPARAM;
+    r = read_value(block, &current);
+    if (r != LRSUCCESS)
+        return r;
+    if ((int64_t)current + change < 0)
+        return LRDECR;
+    if ((int64_t)current + change > UINT32_MAX)
+        return LRINCR;
+    if (change)
+        write_value(block, (uint32_t)(current + change));
+    if (value)
+        *value = (uint32_t)(current + change);
+    return LRSUCCESS;
+}
+
+static int backup_by(int (*block_of)(const maid_t *, int), const maid_t *maid, int src, int dest)
+{
+    uint32_t value;
+    int r = purse_by(block_of, maid, src, 0, &value), block = block_of(maid, dest);
+    if (r == LRSUCCESS && block < 0)
+        r = LRPARAM;
+    if (r == LRSUCCESS)
+        write_value(block, value);
+    return r;
+}
+
+static const uint8_t *common_key(int type)
+{
+    static const uint8_t key_ab[KEY_LEN] = {0xAB, 0xAB, 0xAB, 0xAB, 0xAB, 0xAB};
+    return type ? key_ab : file_key;
+}
+
+static int add_file(int common, const maid_t *maid, int only_sector, int blocks, const uint8_t *content, const uint32_t *purse)
+{
+    int sector, needed = (blocks + 2) / 3, claimed = 0, i;
+    int r = files_ready(0, common_key(common), 0, NULL, NULL);
+    if (r != LRSUCCESS)
+        return r;
+    if (blocks < 1 || (!maid->code && !maid->cluster))
+        return LRPARAM;
+    if (file_block(maid, 0) >= 0)
+        return LRCREATE;
+    for (sector = 1; sector <= 39; sector++)
+        if (maid_is(sector, NULL) && (!only_sector || sector == only_sector) && key_opens(0, common_key(common), sector))
+            claimed++;
+    if (claimed < needed)
+        return LRCREATE;
+    for (sector = 1; sector <= 39 && needed; sector++) {
+        if (maid_is(sector, NULL) && (!only_sector || sector == only_sector) && key_opens(0, common_key(common), sector)) {
+            dir_entry(sector)[0] = maid->code;
+            dir_entry(sector)[1] = maid->cluster;
+            memset(mifare[sector * 4], 0, 3 * BLOCK_LEN);
+            needed--;
+        }
+    }
+    for (i = 0; content && i < blocks; i++)
+        memcpy(mifare[file_block(maid, i)], content + i * BLOCK_LEN, BLOCK_LEN);
+    if (purse)
+        write_value(file_block(maid, blocks - 1), *purse);
+    return LRSUCCESS;
+}
+
+static int delete_file(int common, const maid_t *maid, int only_sector)
+{
+    int sector, found = 0;
+    int r = files_ready(0, common_key(common), 0, NULL, NULL);
+    if (r != LRSUCCESS)
+        return r;
+    for (sector = 1; sector <= 39; sector++) {
+        if ((maid ? maid_is(sector, maid) : !maid_is(sector, NULL) && dir_entry(sector))
+                && (!only_sector || sector == only_sector)) {
+            memset(dir_entry(sector), 0, 2);
+            memset(mifare[sector * 4], 0, 3 * BLOCK_LEN);
+            found = 1;
+        }
+    }
+    return maid && !found ? LRNOFILE : LRSUCCESS;
+}
+
+EXPORT int RDINTv2_AntennaControl(uint8_t port, int select) { return VELVEVO_AntennaControl(port, select); }
+
+EXPORT int RDINTv2_AntennaSelect(uint8_t port, uint8_t antenna, int on)
+{
+    if (antenna < 1 || antenna > 4)
+        return LRPARAM;
+    antenna_switch = on ? antenna_switch | 1 << (antenna - 1) : antenna_switch & ~(1 << (antenna - 1));
+    return LRSUCCESS;
+}
+
+EXPORT int RDINTv2_DeviceControl(uint8_t port, int map) { return VELVEVO_DeviceControl(port, map); }
+
+EXPORT int RDINTv2_DeviceBlinkControl(uint8_t port, int map, uint8_t duration)
+{
+    return VELVEVO_DeviceBlinkControl(port, map, duration, duration, duration, duration);
+}
+
+EXPORT int RDINTv2_OpenCardReverse(uint8_t port, uint32_t *serial, int reverse)
+{
+    uint8_t uid[11], atqa[3], sak[2];
+    VELVEVO_OpenCard(port, 1, uid, atqa, sak);
+    *serial = reverse ? (uint32_t)uid[1] << 24 | uid[2] << 16 | uid[3] << 8 | uid[4]
+                      : (uint32_t)uid[4] << 24 | uid[3] << 16 | uid[2] << 8 | uid[1];
+    return LRSUCCESS;
+}
+
+EXPORT int RDINTv2_OpenCard(uint8_t port, uint32_t *serial) { return RDINTv2_OpenCardReverse(port, serial, 0); }
+
+EXPORT int RDINTv2_CloseCard(uint8_t port) { return VELVEVO_CloseCard(port); }
+
+EXPORT int RDINTv2_LoadKeyFileW(uint8_t port, const uint16_t *password)
+{
+    int i;
+    for (i = 0; key_file_password[i] && password[i] == key_file_password[i]; i++)
+        ;
+    if (key_file_password[i] || password[i])
+        return LRACCESS;
+    key_file_loaded = 1;
+    return LRSUCCESS;
+}
+
+EXPORT int RDINTv2_DeleteKeyFile(uint8_t port)
+{
+    key_file_loaded = 0;
+    return LRSUCCESS;
+}
+
+EXPORT int RDINTv2_FormatCard(uint8_t port, int common)
+{
+    model_init();
+    if (!card_open)
+        return LRCRDNOTOPEN;
+    if (!key_opens(0, common_key(common), 0) || !key_opens(0, common_key(common), 16))
+        return LRACCESS;
+    memset(mifare[1], 0, 2 * BLOCK_LEN);
+    memset(mifare[64], 0, 3 * BLOCK_LEN);
+    mifare[1][1] = mifare[64][1] = 0x01;
+    mifare[3][9] = mifare[67][9] = 0xC1;
+    return LRSUCCESS;
+}
+
+EXPORT int RDINTv2_UnformatCard(uint8_t port, int common, int delete_all)
+{
+    int r = delete_all ? delete_file(common, NULL, 0) : files_ready(0, common_key(common), 0, NULL, NULL);
+    if (r != LRSUCCESS)
+        return r;
+    memset(mifare[1], 0, 2 * BLOCK_LEN);
+    memset(mifare[64], 0, 3 * BLOCK_LEN);
+    mifare[3][9] = mifare[67][9] = 0x69;
+    return LRSUCCESS;
+}
+
+/* pMadS50 and pMadS70: the first MAID in sectors 1 to 15 and in sectors 17 to 39, 00 00 if none. */
+static int read_dir(int mad_type, const uint8_t *mad_key, maid_t *s50, maid_t *s70)
+{
+    int sector, r = files_ready(mad_type, mad_key, 0, NULL, NULL);
+    if (r != LRSUCCESS)
+        return r;
+    memset(s50, 0, sizeof *s50);
+    memset(s70, 0, sizeof *s70);
+    for (sector = 39; sector >= 1; sector--)
+        if (!maid_is(sector, NULL) && dir_entry(sector))
+            memcpy(sector < 16 ? s50 : s70, dir_entry(sector), 2);
+    return LRSUCCESS;
+}
+
+EXPORT int RDINTv2_ReadCardDir(uint8_t port, maid_t *s50, maid_t *s70) { return read_dir(0, loaded_key(), s50, s70); }
+
+EXPORT int RDINTv2_NS_ReadCardDir(uint8_t port, int mad_type, const uint8_t *mad_key, maid_t *s50, maid_t *s70)
+{
+    return read_dir(mad_type, mad_key, s50, s70);
+}
+
+#define FILE_CALL(mad_type, mad_key, type, key, maid, call) \
+    int r = files_ready(mad_type, mad_key, type, key, maid); \
+    return r == LRSUCCESS ? (call) : r
+
+EXPORT int RDINTv2_ReadCardFile(uint8_t port, const maid_t *maid, uint8_t start, uint8_t count, uint8_t *read, uint8_t *data)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, move_blocks(0, file_block, maid, start, count, data, read));
+}
+
+EXPORT int RDINTv2_WriteCardFile(uint8_t port, const maid_t *maid, uint8_t start, uint8_t *data, uint8_t count, uint8_t *written)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, move_blocks(1, file_block, maid, start, count, data, written));
+}
+
+EXPORT int RDINTv2_ReadCardByMAID(uint8_t port, const maid_t *maid, uint8_t start, uint8_t count, uint8_t *read, uint8_t *data)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, move_blocks(0, maid_block, maid, start, count, data, read));
+}
+
+EXPORT int RDINTv2_WriteCardByMAID(uint8_t port, const maid_t *maid, uint8_t start, uint8_t *data, uint8_t count, uint8_t *written)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, move_blocks(1, maid_block, maid, start, count, data, written));
+}
+
+EXPORT int RDINTv2_NS_ReadCardFile(uint8_t port, int mad_type, const uint8_t *mad_key, int type, const uint8_t *key,
+                                   const maid_t *maid, uint8_t start, uint8_t count, uint8_t *read, uint8_t *data)
+{
+    FILE_CALL(mad_type, mad_key, type, key, maid, move_blocks(0, file_block, maid, start, count, data, read));
+}
+
+EXPORT int RDINTv2_NS_WriteCardFile(uint8_t port, int mad_type, const uint8_t *mad_key, int type, const uint8_t *key,
+                                    const maid_t *maid, uint8_t start, uint8_t *data, uint8_t count, uint8_t *written)
+{
+    FILE_CALL(mad_type, mad_key, type, key, maid, move_blocks(1, file_block, maid, start, count, data, written));
+}
+
+EXPORT int RDINTv2_NS_ReadCard(uint8_t port, int type, const uint8_t *key, uint8_t start, uint8_t count, uint8_t *read, uint8_t *data)
+{
+    int r = keys_for_blocks(type, key, start, count);
+    return r == LRSUCCESS ? move_blocks(0, card_block, NULL, start, count, data, read) : r;
+}
+
+EXPORT int RDINTv2_NS_WriteCard(uint8_t port, int type, const uint8_t *key, uint8_t start, uint8_t *data, uint8_t count, uint8_t *written)
+{
+    int r = keys_for_blocks(type, key, start, count);
+    return r == LRSUCCESS ? move_blocks(1, card_block, NULL, start, count, data, written) : r;
+}
+
+EXPORT int RDINTv2_ReadCard(uint8_t port, uint8_t start, uint8_t count, uint8_t *read, uint8_t *data)
+{
+    return RDINTv2_NS_ReadCard(port, 0, loaded_key(), start, count, read, data);
+}
+
+EXPORT int RDINTv2_WriteCard(uint8_t port, uint8_t start, uint8_t *data, uint8_t count, uint8_t *written)
+{
+    return RDINTv2_NS_WriteCard(port, 0, loaded_key(), start, data, count, written);
+}
+
+EXPORT int RDINTv2_IncrementPurse(uint8_t port, const maid_t *maid, uint8_t n, const uint32_t *value)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, purse_by(file_block, maid, n, *value, NULL));
+}
+
+EXPORT int RDINTv2_DecrementPurse(uint8_t port, const maid_t *maid, uint8_t n, const uint32_t *value)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, purse_by(file_block, maid, n, -(int64_t)*value, NULL));
+}
+
+EXPORT int RDINTv2_ReadPurse(uint8_t port, const maid_t *maid, uint8_t n, uint32_t *value)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, purse_by(file_block, maid, n, 0, value));
+}
+
+EXPORT int RDINTv2_BackupPurse(uint8_t port, const maid_t *maid, uint8_t src, uint8_t dest)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, backup_by(file_block, maid, src, dest));
+}
+
+EXPORT int RDINTv2_IncrementPurseByMAID(uint8_t port, const maid_t *maid, uint8_t block, const uint32_t *value)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, purse_by(maid_block, maid, block, *value, NULL));
+}
+
+EXPORT int RDINTv2_DecrementPurseByMAID(uint8_t port, const maid_t *maid, uint8_t block, const uint32_t *value)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, purse_by(maid_block, maid, block, -(int64_t)*value, NULL));
+}
+
+EXPORT int RDINTv2_ReadPurseByMAID(uint8_t port, const maid_t *maid, uint8_t block, uint32_t *value)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, purse_by(maid_block, maid, block, 0, value));
+}
+
+EXPORT int RDINTv2_BackupPurseByMAID(uint8_t port, const maid_t *maid, uint8_t src, uint8_t dest)
+{
+    FILE_CALL(0, loaded_key(), 0, loaded_key(), maid, backup_by(maid_block, maid, src, dest));
+}
+
+EXPORT int RDINTv2_NS_IncrementPurse(uint8_t port, int mad_type, const uint8_t *mad_key, int type, const uint8_t *key,
+                                     const maid_t *maid, uint8_t n, const uint32_t *value)
+{
+    FILE_CALL(mad_type, mad_key, type, key, maid, purse_by(file_block, maid, n, *value, NULL));
+}
+
+EXPORT int RDINTv2_NS_DecrementPurse(uint8_t port, int mad_type, const uint8_t *mad_key, int type, const uint8_t *key,
+                                     const maid_t *maid, uint8_t n, const uint32_t *value)
+{
+    FILE_CALL(mad_type, mad_key, type, key, maid, purse_by(file_block, maid, n, -(int64_t)*value, NULL));
+}
+
+EXPORT int RDINTv2_NS_ReadPurse(uint8_t port, int mad_type, const uint8_t *mad_key, int type, const uint8_t *key,
+                                const maid_t *maid, uint8_t n, uint32_t *value)
+{
+    FILE_CALL(mad_type, mad_key, type, key, maid, purse_by(file_block, maid, n, 0, value));
+}
+
+EXPORT int RDINTv2_NS_BackupPurse(uint8_t port, int mad_type, const uint8_t *mad_key, int type, const uint8_t *key,
+                                  const maid_t *maid, uint8_t src, uint8_t dest)
+{
+    FILE_CALL(mad_type, mad_key, type, key, maid, backup_by(file_block, maid, src, dest));
+}
+
+/* u8BlkNo: the file's size in blocks (AddCardFile) or the purse's block in its file (AddCardPurse). */
+EXPORT int RDINTv2_AddCardFile(uint8_t port, int common, const maid_t *maid, uint8_t blocks, const uint8_t *content)
+{
+    return add_file(common, maid, 0, blocks, content, NULL);
+}
+
+EXPORT int RDINTv2_AddCardFileByMAID(uint8_t port, int common, const maid_t *maid, uint8_t sector, uint8_t blocks, const uint8_t *content)
+{
+    return blocks > 3 || !dir_entry(sector) ? LRPARAM : add_file(common, maid, sector, blocks, content, NULL);
+}
+
+EXPORT int RDINTv2_AddCardPurse(uint8_t port, int common, const maid_t *maid, uint8_t n, const uint32_t *value)
+{
+    return n > 2 ? LRPARAM : add_file(common, maid, 0, n + 1, NULL, value);
+}
+
+EXPORT int RDINTv2_AddCardPurseByMAID(uint8_t port, int common, const maid_t *maid, uint8_t sector, uint8_t n, const uint32_t *value)
+{
+    return n > 2 || !dir_entry(sector) ? LRPARAM : add_file(common, maid, sector, n + 1, NULL, value);
+}
+
+EXPORT int RDINTv2_DeleteCardFile(uint8_t port, int common, const maid_t *maid) { return delete_file(common, maid, 0); }
+
+EXPORT int RDINTv2_DeleteCardFileByMAID(uint8_t port, int common, const maid_t *maid, uint8_t sector)
+{
+    return dir_entry(sector) ? delete_file(common, maid, sector) : LRPARAM;
+}
+
+EXPORT int RDINTv2_DeleteAllFile(uint8_t port, int common) { return delete_file(common, NULL, 0); }
