@@ -8,4 +8,13 @@ for lib in coredll ipaqutil; do
 done
 gcc -shared -fPIC -O2 -fvisibility=hidden -o stubs/velvevo/libVELVEVO.so stubs/velvevo/velvevo.c
 dotnet build CYTEREN.slnx -nologo -v q -clp:ErrorsOnly
-LD_LIBRARY_PATH="$PWD/stubs/network:$PWD/stubs/velvevo" LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a dotnet test CYTEREN.slnx --no-build -nologo
+out="$(mktemp)"
+set +e
+LD_LIBRARY_PATH="$PWD/stubs/network:$PWD/stubs/velvevo" LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" \
+    xvfb-run -a dotnet test CYTEREN.slnx --no-build -nologo 2>&1 | tee "$out"
+status=${PIPESTATUS[0]}
+set -e
+# One closing line for all test assemblies.
+echo "$(grep -o 'Passed: *[0-9]*' "$out" | awk '{s += $2} END {print s + 0}') passed, $(grep -o 'Failed: *[0-9]*' "$out" | awk '{s += $2} END {print s + 0}') failed"
+rm -f "$out"
+exit $status
