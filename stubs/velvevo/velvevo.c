@@ -23,7 +23,7 @@ enum {
 /* ----- the reader */
 static const uint8_t reader_serial[8] = {'V', 'V', '0', '0', '0', '0', '0', '1'};
 static const uint8_t firmware[4] = {2, 1, 0, 0x0A};
-static uint8_t device_state, antenna_select, antenna_switch = 1, working_type = 0x41;
+static uint8_t antenna_switch = 1; /* ANTENNA_SWITCH bits of the antennas switched on */
 static uint8_t default_keys[16][KEY_LEN];
 static char keys[64];
 static int keys_len, kb_on, button_presses = -1;
@@ -95,9 +95,9 @@ static int read_value(int block, uint32_t *value)
     const uint8_t *b = mifare[block];
     int i;
     for (i = 0; i < 4; i++)
-        if (b[i] != b[i + 8] || (uint8_t)~b[i] != b[i + 4])
+        if (b[i] != b[i + 8] || (b[i] ^ b[i + 4]) != 0xFF)
             return LRPURSE;
-    if ((uint8_t)~b[12] != b[13] || (uint8_t)~b[14] != b[15])
+    if ((b[12] ^ b[13]) != 0xFF || (b[14] ^ b[15]) != 0xFF)
         return LRPURSE;
     memcpy(value, b, 4);
     return LRSUCCESS;
@@ -278,24 +278,17 @@ EXPORT int VELVEVO_ReaderInfo(uint8_t port, uint8_t *serial, uint8_t *fw)
     return LRSUCCESS;
 }
 
-EXPORT int VELVEVO_DeviceControl(uint8_t port, int type)
-{
-    device_state = (uint8_t)type;
-    return LRSUCCESS;
-}
+/* LEDs and beeper: every DEVICE_CONTROL map is valid, and there is nothing here to light. */
+EXPORT int VELVEVO_DeviceControl(uint8_t port, int type) { return LRSUCCESS; }
 
 EXPORT int VELVEVO_DeviceBlinkControl(uint8_t port, int type, uint8_t red, uint8_t green, uint8_t yellow, uint8_t sound)
 {
-    device_state = (uint8_t)type;
     return LRSUCCESS;
 }
 
 EXPORT int VELVEVO_AntennaControl(uint8_t port, int select)
 {
-    if (select & ~(0x01 | 0x08 | 0x10))
-        return LRPARAM;
-    antenna_select = (uint8_t)select;
-    return LRSUCCESS;
+    return select & ~(0x01 | 0x08 | 0x10) ? LRPARAM : LRSUCCESS;
 }
 
 EXPORT int VELVEVO_AntennaAmount(uint8_t port, uint8_t antennas)
@@ -314,10 +307,7 @@ EXPORT int VELVEVO_ReadModuleType(uint8_t port, int *type)
 
 EXPORT int VELVEVO_WorkingType(uint8_t port, int type)
 {
-    if (type != 0x41 && type != 0x42 && type != 0x31 && type != 0x73)
-        return LRPARAM;
-    working_type = (uint8_t)type;
-    return LRSUCCESS;
+    return type != 0x41 && type != 0x42 && type != 0x31 && type != 0x73 ? LRPARAM : LRSUCCESS;
 }
 
 EXPORT int VELVEVO_ButtonCheck(uint8_t port, uint8_t *status)
