@@ -637,56 +637,54 @@ EXPORT int VELVEVO_STCardIntoDeactive(uint8_t port)
     return LRSUCCESS;
 }
 
-EXPORT int VELVEVO_SR176ReadBlock(uint8_t port, uint8_t block, uint8_t *data)
+/* An ST chip's block: the chip selected and the block one of its count. */
+static int st_block(int block, int count)
 {
     if (!st_selected)
         return LRNOCARD;
-    if (block >= 16)
-        return LRPARAM;
-    memcpy(data, sr176[block], 2);
-    return LRSUCCESS;
+    return block < count ? LRSUCCESS : LRPARAM;
+}
+
+EXPORT int VELVEVO_SR176ReadBlock(uint8_t port, uint8_t block, uint8_t *data)
+{
+    int r = st_block(block, 16);
+    if (r == LRSUCCESS)
+        memcpy(data, sr176[block], 2);
+    return r;
 }
 
 EXPORT int VELVEVO_SR176WriteBlock(uint8_t port, uint8_t block, const uint8_t *data)
 {
-    if (!st_selected)
-        return LRNOCARD;
-    if (block >= 16)
-        return LRPARAM;
-    if (sr176_locked[block])
-        return LRWRITE;
-    memcpy(sr176[block], data, 2);
-    return LRSUCCESS;
+    int r = st_block(block, 16);
+    if (r == LRSUCCESS && sr176_locked[block])
+        r = LRWRITE;
+    if (r == LRSUCCESS)
+        memcpy(sr176[block], data, 2);
+    return r;
 }
 
 EXPORT int VELVEVO_SR176LockBlock(uint8_t port, uint8_t block)
 {
-    if (!st_selected)
-        return LRNOCARD;
-    if (block >= 16)
-        return LRPARAM;
-    sr176_locked[block] = 1;
-    return LRSUCCESS;
+    int r = st_block(block, 16);
+    if (r == LRSUCCESS)
+        sr176_locked[block] = 1;
+    return r;
 }
 
 EXPORT int VELVEVO_SRIX4KReadBlock(uint8_t port, uint8_t block, uint8_t *data)
 {
-    if (!st_selected)
-        return LRNOCARD;
-    if (block >= 128)
-        return LRPARAM;
-    memcpy(data, srix4k[block], 4);
-    return LRSUCCESS;
+    int r = st_block(block, 128);
+    if (r == LRSUCCESS)
+        memcpy(data, srix4k[block], 4);
+    return r;
 }
 
 EXPORT int VELVEVO_SRIX4KWriteBlock(uint8_t port, uint8_t block, const uint8_t *data)
 {
-    if (!st_selected)
-        return LRNOCARD;
-    if (block >= 128)
-        return LRPARAM;
-    memcpy(srix4k[block], data, 4);
-    return LRSUCCESS;
+    int r = st_block(block, 128);
+    if (r == LRSUCCESS)
+        memcpy(srix4k[block], data, 4);
+    return r;
 }
 
 EXPORT int VELVEVO_SRIX4KAuth(uint8_t port, const uint8_t *auth)
