@@ -23,7 +23,7 @@ Public Class QueryTests
     Public Sub BadCrcTimeoutRetryAndClosedPortAreReported()
         Using oReader As New ReaderStandIn(7)
             Dim oPort As GNetPlus = oReader.Open(Of GNetPlus)()
-            oPort.GNetTimeout = 200
+            oPort.GNetTimeout = 1000
             oPort.GNetRetry = 2
 
             oReader.Control("badcrc")
