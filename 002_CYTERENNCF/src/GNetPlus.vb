@@ -807,7 +807,10 @@ Public Class GNetPlus
 
     Public Function EnumCommPortNum(ByVal Index As Integer, ByVal PortFilter As String) As Short
         Dim iRet As Short = 0
-        If Index = 0 AndAlso m_bSkipListPorts = False Then Me.NumOfPorts(PortFilter)
+        If Index = 0 Then
+            If m_bSkipListPorts = False Then Me.NumOfPorts(PortFilter)
+            m_bSkipListPorts = False
+        End If
         If Index < m_iPortsCount Then iRet = m_nPorts(Index)
         Return iRet
     End Function
@@ -1448,6 +1451,7 @@ Public Class GNetPlus
                     If m_iInputLen = 0 Then
                         m_oRxBuffer.Take(bDataBuff)
                     Else
+                        If m_oRxBuffer.GetSize() > 0 Then ReDim bDataBuff(Math.Min(m_iInputLen, m_oRxBuffer.GetSize()) - 1)
                         m_oRxBuffer.Take(bDataBuff, 0, m_iInputLen)
                     End If
                     tmp = bDataBuff

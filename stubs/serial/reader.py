@@ -184,7 +184,7 @@ class Reader:
         self.registers[start:start + len(values)] = values
 
     def record_count(self, data):
-        return len(self.records).to_bytes(2, 'big')
+        return len(self.records).to_bytes(4, 'big')
 
     def first_record(self, data):
         self.record_pos = 0

@@ -93,6 +93,7 @@ Public Class DeviceTests
             Assert.True(oPort.AddRecord("first"))
             Assert.True(oPort.AddRecord(New Byte() {1, 2, 3}))
             Assert.Equal(2, oPort.GetRecordCount())
+            Assert.Equal(GNetPlus.GNetErrorConstants.IDS_MF_ERR_OK, oPort.GNetErrorCode())
             Dim sRecord As String = Nothing
             Assert.True(oPort.GetFirstRecord(sRecord))
             Assert.Equal("first", sRecord)

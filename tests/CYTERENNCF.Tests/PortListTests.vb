@@ -58,5 +58,8 @@ Public Class PortListTests
         Assert.Equal("COM7", oPort.EnumCommPort(0, "BuiltIn;!USB"))
         Assert.Equal(CShort(12), oPort.EnumCommPortNum(1, "BuiltIn;!USB"))
         Assert.Equal("USB", oPort.CommPortClass(3))
+        ' Each walk from index 0 lists its own filter's ports.
+        Assert.Equal(CShort(3), oPort.EnumCommPortNum(0, "!BuiltIn"))
+        Assert.Equal(CShort(7), oPort.EnumCommPortNum(0, "!USB"))
     End Sub
 End Class

@@ -38,6 +38,13 @@ Public Class SerialLineTests
             Assert.Null(oPort.Input)
             Assert.True(iEvents > 0)
 
+            ' Binary Input with InputLen takes just that many bytes, and the next Input the rest.
+            oReader.Control("raw 00 FF 01 80 7F")
+            Assert.True(ReaderStandIn.WaitFor(oPort, Function() oPort.InBufferCount = 5))
+            oPort.InputLen = 3
+            Assert.Equal(New Byte() {0, &HFF, 1}, oPort.Input)
+            Assert.Equal(New Byte() {&H80, &H7F}, oPort.Input)
+
             oReader.Control("raw 01 41")
             Assert.True(ReaderStandIn.WaitFor(oPort, Function() oPort.InBufferCount = 2))
             oPort.InBufferCount = 0
