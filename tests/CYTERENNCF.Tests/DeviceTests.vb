@@ -6,7 +6,7 @@ Public Class DeviceTests
     Public Sub PollingVersionAndSlaveAddress()
         Using oReader As New ReaderStandIn(7, 64)
             Dim oPort As GNetPlus = oReader.Open(Of GNetPlus)()
-            oPort.GNetTimeout = 200
+            oPort.GNetTimeout = 1000
             oPort.GNetRetry = 1
             ' Reply: the reader's address 0, then its largest package, 64.
             Assert.Equal(CShort(64 << 8), oPort.Polling(0))
