@@ -38,9 +38,9 @@ static int model_ready, card_open;
 
 static struct {
     uint8_t uid[8], dsfid, afi, block[64][4], locked[64], afi_locked, dsfid_locked, password[4];
-    int quiet;
+    int quiet, killed;
     uint8_t auto_afi, auto_mask_len, auto_mask[8];
-} tag = {{0xE0, 0x07, 0x00, 0x00, 0x12, 0x34, 0x56, 0x78}, 0, 0, {{0}}, {0}, 0, 0, {0, 0, 0, 0}, 0, 0, 0, {0}};
+} tag = {{0xE0, 0x07, 0x00, 0x00, 0x12, 0x34, 0x56, 0x78}, 0, 0, {{0}}, {0}, 0, 0, {0, 0, 0, 0}, 0, 0, 0, 0, {0}};
 
 static uint8_t sr176[16][2], sr176_locked[16], srix4k[128][4];
 static const uint8_t srix4k_uid[8] = {0x01, 0x02, 0x03, 0x04, 0x05, 0x06, 0x33, 0xD0};
@@ -370,10 +370,13 @@ EXPORT int VELVEVO_GetReturnDataArray(uint8_t port, uint8_t index, uint8_t offse
     return LRSUCCESS;
 }
 
-/* ----- ISO15693 tag. Flag bit 0x10 addresses the tag by its UID. */
+/* ----- ISO15693 tag. Flag bit 0x10 addresses the tag by its UID (in an inventory: compares the AFI).
+ * A killed tag answers nothing. */
 static int tag_reached(int flag, const uint8_t *uid)
 {
     model_init();
+    if (tag.killed)
+        return LRNOCARD;
     if (flag & 0x10)
         return memcmp(uid, tag.uid, 8) ? LRNOCARD : LRSUCCESS;
     return tag.quiet ? LRNOCARD : LRSUCCESS;
@@ -392,7 +395,7 @@ static int mask_matches(int afi, int mask_len, const uint8_t *mask)
 
 EXPORT int VELVEVO_ISO15693Inventory(uint8_t port, uint8_t flag, uint8_t afi, uint8_t mask_len, const uint8_t *mask, uint8_t *dsfid, uint8_t *uid)
 {
-    if (tag_reached(0, NULL) != LRSUCCESS || !mask_matches(afi, mask_len, mask))
+    if (tag_reached(0, NULL) != LRSUCCESS || !mask_matches(flag & 0x10 ? afi : 0, mask_len, mask))
         return LRNOCARD;
     *dsfid = tag.dsfid;
     uid[0] = 8;
@@ -511,7 +514,7 @@ EXPORT int VELVEVO_ISO15693AutoInventoryParam(uint8_t port, uint8_t flag, uint8_
 {
     if (mask_len > 64)
         return LRPARAM;
-    tag.auto_afi = afi;
+    tag.auto_afi = flag & 0x10 ? afi : 0;
     tag.auto_mask_len = mask_len;
     memcpy(tag.auto_mask, mask, (mask_len + 7) / 8);
     return LRSUCCESS;
@@ -522,8 +525,7 @@ EXPORT int VELVEVO_ISO15693AutoInventory4Antennas(uint8_t port, uint8_t *grl)
 {
     uint8_t found[36];
     int n = 0, antenna;
-    model_init();
-    if (tag.quiet || !mask_matches(tag.auto_afi, tag.auto_mask_len, tag.auto_mask))
+    if (tag_reached(0, NULL) != LRSUCCESS || !mask_matches(tag.auto_afi, tag.auto_mask_len, tag.auto_mask))
         return LRNOCARD;
     for (antenna = 1; antenna <= 8; antenna <<= 1) {
         if (antenna_switch & antenna) {
@@ -542,7 +544,7 @@ EXPORT int VELVEVO_ISO15693AutoInventory4Antennas(uint8_t port, uint8_t *grl)
 EXPORT int TI_ISO15693Inventory(uint8_t port, uint8_t afi, uint8_t mask_len, const uint8_t *mask, uint8_t *dsfid, uint8_t *uid)
 {
     uint8_t with_len[9];
-    int r = VELVEVO_ISO15693Inventory(port, 0, afi, mask_len, mask, dsfid, with_len);
+    int r = VELVEVO_ISO15693Inventory(port, 0x10, afi, mask_len, mask, dsfid, with_len);
     if (r == LRSUCCESS)
         memcpy(uid, with_len + 1, 8);
     return r;
@@ -570,18 +572,19 @@ EXPORT int TI_ISO15693LockBlock(uint8_t port, uint8_t block)
 
 EXPORT int TI_ISO15693Kill(uint8_t port, const uint8_t *password)
 {
-    model_init();
+    if (tag_reached(0x10, tag.uid) != LRSUCCESS)
+        return LRNOCARD;
     if (memcmp(password, tag.password, 4))
         return LRACCESS;
-    memset(tag.uid, 0, 8); /* a killed tag answers no more */
-    tag.quiet = 1;
+    tag.killed = 1;
     return LRSUCCESS;
 }
 
 /* Writes the 4 bytes pcu8NewCardPassword into the block, once the tag's password is given. */
 EXPORT int TI_ISO15693WriteSingleBlockPwd(uint8_t port, const uint8_t *password, uint8_t block, const uint8_t *data)
 {
-    model_init();
+    if (tag_reached(0x10, tag.uid) != LRSUCCESS)
+        return LRNOCARD;
     if (memcmp(password, tag.password, 4))
         return LRACCESS;
     return TI_ISO15693Write(port, block, data);

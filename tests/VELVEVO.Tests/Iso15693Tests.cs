@@ -1,10 +1,22 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using Xunit;
+using Xunit.Abstractions;
+using Xunit.Sdk;
 
 namespace VELVEVO.Tests
 {
-    // Jobs 29 and 30: the ISO15693 tag through RDINTnon and through the TI forms.
+    // Runs a class's tests in the order of their names.
+    public class ByName : ITestCaseOrderer
+    {
+        public IEnumerable<T> OrderTestCases<T>(IEnumerable<T> testCases) where T : ITestCase
+            => testCases.OrderBy(t => t.TestMethod.Method.Name);
+    }
+
+    // Jobs 29 and 30: the ISO15693 tag through RDINTnon and through the TI forms. The TI test
+    // kills the one tag of the stand-in, so it runs last.
+    [TestCaseOrderer("VELVEVO.Tests.ByName", "VELVEVO.Tests")]
     public class Iso15693Tests
     {
         const byte Port = 0, General = 0x22, Addressed = 0x32;
@@ -42,9 +54,13 @@ namespace VELVEVO.Tests
             Assert.Equal(0x09, info[9]);
             Assert.Equal(0x07, info[10]);
 
-            Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693StayQuiet(Port, 0x24, ref uid[0]));
+            // The AFI takes part only when the inventory's flag has the AFI bit 0x10.
             byte[] mask = new byte[8], found = new byte[9];
             byte dsfid;
+            Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693Inventory(Port, 0x26, 0xFF, 0, ref mask[0], out dsfid, out found[0]));
+            Assert.Equal(VELVEVO_RESULT.LRNOCARD, RDINTnon.ISO15693Inventory(Port, 0x36, 0x08, 0, ref mask[0], out dsfid, out found[0]));
+
+            Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693StayQuiet(Port, 0x24, ref uid[0]));
             Assert.Equal(VELVEVO_RESULT.LRNOCARD, RDINTnon.ISO15693Inventory(Port, 0x26, 0, 0, ref mask[0], out dsfid, out found[0]));
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693Select(Port, 0x25, ref uid[0]));
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693Reset2Ready(Port, 0x26, ref uid[0]));
@@ -52,7 +68,7 @@ namespace VELVEVO.Tests
 
             byte length;
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.AntennaAmount(Port, (byte)ANTENNA_SWITCH.ANTENNA4));
-            Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693AutoInventoryParam(Port, 0x26, 0, 8, ref uid[0]));
+            Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693AutoInventoryParam(Port, 0x26, 0xFF, 8, ref uid[0]));
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693AutoInventory4Antennas(Port, out length));
             byte[] seen = new byte[length];
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.GetReturnDataArray(Port, 0, 0, out seen[0]));
@@ -84,6 +100,11 @@ namespace VELVEVO.Tests
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, TI.ISO15693StayQuiet(Port));
             Assert.Equal(VELVEVO_RESULT.LRNOCARD, TI.ISO15693Inventory(Port, 0, 0, ref mask[0], out dsfid, out uid[0]));
             Assert.Equal(VELVEVO_RESULT.LRSUCCESS, RDINTnon.ISO15693Select(Port, 0x35, ref uid[0]));
+
+            Assert.Equal(VELVEVO_RESULT.LRSUCCESS, TI.ISO15693Kill(Port, ref password[0]));
+            Assert.Equal(VELVEVO_RESULT.LRNOCARD, TI.ISO15693Read(Port, 12, 1, out read[0]));
+            Assert.Equal(VELVEVO_RESULT.LRNOCARD, TI.ISO15693Write(Port, 12, ref data[0]));
+            Assert.Equal(VELVEVO_RESULT.LRNOCARD, TI.ISO15693Inventory(Port, 0, 0, ref mask[0], out dsfid, out uid[0]));
         }
     }
 }
