@@ -8,8 +8,8 @@ python3 stubs/serial/reader.py COM7: </dev/null & sleep 1
 LD_PRELOAD="$PWD/stubs/serial/libptyshim.so" xvfb-run -a mono examples/CYTERENNCF.Example/bin/Debug/net48/CYTERENNCF.Example.exe COM7
 kill $!
 
-echo "== CYTERENNCFNetwork (modHPiPAQ on the coredll and utility library stand-ins)"
-LD_LIBRARY_PATH="$PWD/stubs/network" mono examples/CYTERENNCFNetwork.Example/bin/Debug/net48/CYTERENNCFNetwork.Example.exe
+echo "== CYTERENNCFNetwork (clsNetworkAdapters and modHPiPAQ on the network stand-ins, low-address Mono host)"
+GLIBC_TUNABLES=glibc.malloc.arena_max=1 LD_LIBRARY_PATH="$PWD/stubs/network" stubs/network/bin/mono examples/CYTERENNCFNetwork.Example/bin/Debug/net48/CYTERENNCFNetwork.Example.exe
 
 echo "== VELVEVO (the binding on the stand-in SDK library)"
 LD_LIBRARY_PATH="$PWD/stubs/velvevo" mono examples/VELVEVO.Example/bin/Debug/net48/VELVEVO.Example.exe
