@@ -25,7 +25,7 @@ namespace VELVEVO
 		/// </summary>
 		/// <param name="u8COMPort">Inner Index from Reader open function</param>
 		/// <param name="u8Type">USB, TS-232, TCP, WIFI</param>
-		[DllImport("VELVEVO.dll", EntryPoint = "SetCommucation", ExactSpelling = true, CharSet = CharSet.Unicode, SetLastError = true)]
+		[DllImport("VELVEVO.dll", EntryPoint = "VELVEVO_SetCommucation", ExactSpelling = true, CharSet = CharSet.Unicode, SetLastError = true)]
 		private static extern VELVEVO_RESULT SetCommucation(byte u8COMPort, COMMUCATION_DEF u8Type);
 
 		/// <summary>
@@ -85,7 +85,7 @@ namespace VELVEVO
 		/// <param name="u8COMPort">Inner Index from Reader open function</param>
 		/// <param name="u8RegSelect">RC632 Register No</param>
 		/// <param name="pu8RegData">Register Data Pointer</param>
-		[DllImport("VELVEVO.dll", EntryPoint = "RC632RegRead", ExactSpelling = true, CharSet = CharSet.Unicode, SetLastError = true)]
+		[DllImport("VELVEVO.dll", EntryPoint = "VELVEVO_RC632RegRead", ExactSpelling = true, CharSet = CharSet.Unicode, SetLastError = true)]
 		private static extern VELVEVO_RESULT RC632RegRead(byte u8COMPort, byte u8RegSelect, out byte pu8RegData);
 
 		/// <summary>

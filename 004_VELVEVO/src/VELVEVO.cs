@@ -307,7 +307,7 @@ namespace VELVEVO
         LRFIXED = 16,
         LRFIXERR = 15,
         LRMADERR = 14,
-        LRPURSE = 14,
+        LRPURSE = 13,
         LRRESTORE = 12,
         LRTRANSFER = 11,
         LRDECR = 10,
