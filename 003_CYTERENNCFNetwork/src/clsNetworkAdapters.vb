@@ -146,7 +146,7 @@ Public Class clsNetworkAdapters
     ''' </summary>
     Public Class IP_ADAPTER_INFO
 
-        Private m_pBuffer As IntPtr = IntPtr.Zero
+        Friend m_pBuffer As IntPtr = IntPtr.Zero
         Private m_bIsNext As Boolean = False
 
 
@@ -233,7 +233,9 @@ Public Class clsNetworkAdapters
             Dim oPWiFiKey As RegistryKey = Microsoft.Win32.Registry.LocalMachine
             Dim szPWiFiKey As String = "{98C5250D-C29A-4985-AE5F-AFE5367E5006}"
             Dim strSubKeys() As String
-            strSubKeys = oPWiFiKey.OpenSubKey("System\CurrentControlSet\Control\Power\State\Suspend").GetSubKeyNames
+            oPWiFiKey = oPWiFiKey.OpenSubKey("System\CurrentControlSet\Control\Power\State\Suspend")
+            strSubKeys = oPWiFiKey.GetSubKeyNames
+            oPWiFiKey.Close()
             If strSubKeys IsNot Nothing AndAlso strSubKeys.Length > 0 Then
                 bFind = False
                 For iIndex = 0 To UBound(strSubKeys)
@@ -543,6 +545,7 @@ Public Class clsNetworkAdapters
                 oNextInfo = .oNext()
             End With
         Loop
+        If oFirstInfo IsNot Nothing Then Runtime.InteropServices.Marshal.FreeHGlobal(oFirstInfo.m_pBuffer)
 
         ' Returns Nothing, not an empty array, when no state was read. Collection indexes start at
         ' 1, hence i - 1.
@@ -591,6 +594,7 @@ Public Class clsNetworkAdapters
                     oNextInfo = .oNext()
                 End With
             Loop
+            If oFirstInfo IsNot Nothing Then Runtime.InteropServices.Marshal.FreeHGlobal(oFirstInfo.m_pBuffer)
         End If
         Return bRet
 
@@ -624,6 +628,7 @@ Public Class clsNetworkAdapters
                 oNextInfo = .oNext()
             End With
         Loop
+        If oFirstInfo IsNot Nothing Then Runtime.InteropServices.Marshal.FreeHGlobal(oFirstInfo.m_pBuffer)
         Return bRet
     End Function
 
@@ -652,6 +657,7 @@ Public Class clsNetworkAdapters
                 oNextInfo = .oNext()
             End With
         Loop
+        If oFirstInfo IsNot Nothing Then Runtime.InteropServices.Marshal.FreeHGlobal(oFirstInfo.m_pBuffer)
         Return bRet
     End Function
 

@@ -1,5 +1,6 @@
 Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 Imports CYTEREN.NCF.Network.clsNetworkAdapters
 Imports Microsoft.Win32
 Imports Xunit
@@ -73,5 +74,32 @@ Public Class AdapterTests
         Loop
         Assert.False(IsWiFiAdapterPowerOn())
         SetAdaptersState(aSaved)
+    End Sub
+
+    ' glibc's figures for its heap; uordblks is the bytes handed out and not yet given back.
+    <StructLayout(LayoutKind.Sequential)>
+    Private Structure MallocInfo
+        Public arena, ordblks, smblks, hblks, hblkhd, usmblks, fsmblks, uordblks, fordblks, keepcost As UIntPtr
+    End Structure
+    Private Declare Function mallinfo2 Lib "libc.so.6" () As MallocInfo
+
+    <Fact>
+    Public Sub AdapterWalksGiveBackTheirNativeBuffer()
+        Dim aSaved() As clsAdapterState = GetAdaptersState()
+        Dim lBefore As Long
+        ' The first 400 rounds let Mono's own native tables settle; the last 200 are measured. A
+        ' walk that kept its buffer would keep 640 bytes an adapter on each of their 800 calls.
+        For i As Integer = 1 To 600
+            If i = 401 Then
+                GC.Collect()
+                lBefore = CLng(mallinfo2().uordblks.ToUInt64())
+            End If
+            GetAdaptersState()
+            TrunOffWiFiAdapters()
+            IsWiFiAdapterPowerOn()
+            SetAdaptersState(aSaved)
+        Next
+        GC.Collect()
+        Assert.InRange(CLng(mallinfo2().uordblks.ToUInt64()) - lBefore, Long.MinValue, 64 * 1024)
     End Sub
 End Class
