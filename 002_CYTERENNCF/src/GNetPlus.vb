@@ -2132,9 +2132,9 @@ Public Class GNetPlus
                     iTimeOut = Me.GNetTimeout
                     iPrevCount = m_iDataReceivedCount
                     ' The timeout restarts each time new bytes arrive, so it bounds the silence
-                    ' between bytes rather than the whole reply. Math.Abs keeps the test working
-                    ' when TickCount changes sign.
-                    Do While (Math.Abs(Environment.TickCount - dblPrev) <= iTimeOut) _
+                    ' between bytes rather than the whole reply. The elapsed time is taken modulo
+                    ' 2^32, so the test keeps working when TickCount wraps.
+                    Do While (((CLng(Environment.TickCount) - dblPrev) And &HFFFFFFFFL) <= iTimeOut) _
                         AndAlso Not m_bGNetPlus_Cancel
                         Thread.Sleep(1)
                         'Force to check if ReceiveData
@@ -2207,7 +2207,8 @@ Public Class GNetPlus
                 Else
                     'Change Timeout if port is closed
                     If m_oSerialPort.IsOpen Then
-                        m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_TIMEOUT
+                        ' An error recorded on the way, such as a failed write, is kept.
+                        If m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK Then m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_TIMEOUT
                     Else
                         m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE
                     End If
@@ -2226,13 +2227,14 @@ Public Class GNetPlus
     End Function
 
     ''' <summary>
-    ''' Turns a failed copy into IDS_GNET_ERR_LOSTBYTE when no other error is recorded and
-    ''' m_tGNetPlus.oPackage reports LostByte. Always returns bResult unchanged.
+    ''' Turns a failed copy into IDS_GNET_ERR_LOSTBYTE when no other error is recorded and the
+    ''' buffer that made the copy, m_tGNetPlus.oPackage or m_oGNetPlusReply, reports LostByte.
+    ''' Always returns bResult unchanged.
     ''' </summary>
     Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
         If ((Not bResult) _
         And m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK _
-        And m_tGNetPlus.oPackage.LostByte) Then
+        And (m_tGNetPlus.oPackage.LostByte Or m_oGNetPlusReply.LostByte)) Then
             m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE
         End If
 
@@ -2504,8 +2506,7 @@ Public Class GNetPlus
     End Function
 
     Public Function SetRegister(ByVal iAddr As Integer, ByVal Value As Byte) As Boolean
-        ' The Byte is widened to a Short, so two bytes are written in BitConverter order.
-        Return SetRegister(iAddr, System.BitConverter.GetBytes(CShort(Value)))
+        Return SetRegister(iAddr, New Byte() {Value})
     End Function
 
     Public Function SetRegister(ByVal iAddr As Integer, ByVal Value As Short) As Boolean
@@ -2771,7 +2772,7 @@ Public Class GNetPlus
                     iTimeOut = Me.GNetTimeout
                     iPrevCount = m_iDataReceivedCount
                     Do While ( _
-                        Math.Abs(Environment.TickCount - dblPrev) <= iTimeOut) _
+                        ((CLng(Environment.TickCount) - dblPrev) And &HFFFFFFFFL) <= iTimeOut) _
                         AndAlso Not m_bGNet_Cancel
                         Thread.Sleep(1)
                         'Force to check if ReceiveData
@@ -2880,6 +2881,9 @@ Public Class GNetPlus
         ' read Input or start a Query, which would call back here in the middle of a parse.
         If Not m_bIsOnDataReceived Then
             m_bIsOnDataReceived = True
+            ' The Finally blocks free both guards even when a handler throws, or every later batch
+            ' would be ignored.
+            Try
             ' Soft cap on unread raw bytes: 4096, or InBufferSize when that is larger.
             If m_iInBufferSize < 4096 Then
                 iMaxRxSize = 4096
@@ -2902,6 +2906,7 @@ Public Class GNetPlus
 
                 If iBytes > 0 And m_iEnterDataReceived = 0 Then
                     m_iEnterDataReceived += 1
+                    Try
                     ' Drop any half-built frame when a command has just been sent or when the line
                     ' was idle for at least GNetTimeout ms. DateAndTime.Timer counts seconds,
                     ' hence the * 1000. For example, a last byte at 10.2 s and a new batch at 11.3
@@ -3113,11 +3118,15 @@ Public Class GNetPlus
                         End If
                     End If
 
+                    Finally
                     m_dblLastReceivedTime = DateAndTime.Timer
                     m_iEnterDataReceived -= 1
+                    End Try
                 End If
             End With
+            Finally
             m_bIsOnDataReceived = False
+            End Try
         End If
     End Sub
 
@@ -3170,9 +3179,9 @@ Public Class GNetPlus
     Private Sub m_oSerialPort_PinChanged(ByVal sender As Object, ByVal e As System.IO.Ports.SerialPinChangedEventArgs) Handles m_oSerialPort.PinChanged
         Select Case e.EventType
             Case SerialPinChange.Break 'comEventBreak = 1001 
-            Case SerialPinChange.CDChanged : PostCommEvent(CommEventConstants.comEvCD)
-            Case SerialPinChange.CtsChanged : PostCommEvent(CommEventConstants.comEvCTS)
-            Case SerialPinChange.DsrChanged : PostCommEvent(CommEventConstants.comEvDSR)
+            Case SerialPinChange.CDChanged : m_bCDHolding = m_oSerialPort.CDHolding : PostCommEvent(CommEventConstants.comEvCD)
+            Case SerialPinChange.CtsChanged : m_bCTSHolding = m_oSerialPort.CtsHolding : PostCommEvent(CommEventConstants.comEvCTS)
+            Case SerialPinChange.DsrChanged : m_bDSRHolding = m_oSerialPort.DsrHolding : PostCommEvent(CommEventConstants.comEvDSR)
             Case SerialPinChange.Ring
                 ' The pin event carries no level, so ring holding simply toggles on each change.
                 m_bRingHolding = Not (m_bRingHolding)

@@ -72,10 +72,13 @@ Public Class DeviceTests
             Dim lValue As Long
             Assert.True(oPort.GetRegister(&H30, lValue))
             Assert.Equal(&H1122334455667788L, lValue)
+            Assert.True(oPort.SetRegister(&H41, CByte(&HCD)))
             Assert.True(oPort.SetRegister(&H40, CByte(&HAB)))
             Dim bValue As Byte
             Assert.True(oPort.GetRegister(&H40, bValue))
             Assert.Equal(CByte(&HAB), bValue)
+            Assert.True(oPort.GetRegister(&H41, bValue)) ' a Byte writes one register alone
+            Assert.Equal(CByte(&HCD), bValue)
             Assert.True(oPort.SetRegister(&H50, "reader"))
             Dim sValue As String = Nothing
             Assert.True(oPort.GetRegister(&H50, sValue, 6))
