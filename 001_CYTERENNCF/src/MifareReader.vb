@@ -299,9 +299,11 @@ Public Class MifareReader
         Dim bResult As Boolean = True
 
         ' Authenticate only when sector, key type or key differ from the last successful
-        ' authentication. An m_bSelSector of &HFF, set by request, select and failed
+        ' authentication, or when that authentication has been cleared (halt, auto mode or a
+        ' failed command). An m_bSelSector of &HFF, set by request, select and failed
         ' authentication, forces it.
-        If (m_bSelSector <> bSector) OrElse _
+        If (Not m_bAuthenticate) OrElse _
+            (m_bSelSector <> bSector) OrElse _
             (m_bSelKeyType <> bKeyType) OrElse _
             (m_szSelKey <> szKey) Then
             bResult = mfAuthenticate(bSector, bKeyType, szKey)
@@ -361,7 +363,8 @@ Public Class MifareReader
     Public Function mfWriteEx(ByVal bSector As Byte, ByVal bKeyType As bKeyTypeConstants, ByVal szKey As String, ByVal bBlock As Byte, Optional ByVal bBuffer() As Byte = Nothing, Optional ByVal iSize As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
         Dim bResult As Boolean = True
 
-        If (m_bSelSector <> bSector) OrElse _
+        If (Not m_bAuthenticate) OrElse _
+            (m_bSelSector <> bSector) OrElse _
             (m_bSelKeyType <> bKeyType) OrElse _
             (m_szSelKey <> szKey) Then
             bResult = mfAuthenticate(bSector, bKeyType, szKey)
