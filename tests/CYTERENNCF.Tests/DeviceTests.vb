@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Jobs 5 to 9: identity, clock, registers, event log records, reset, on the reader stand-in.
+' Identity, clock, registers, event log records, reset, on the reader stand-in.
 Public Class DeviceTests
     <Fact>
     Public Sub PollingVersionAndSlaveAddress()

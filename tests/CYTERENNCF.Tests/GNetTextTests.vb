@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Jobs 10 and 11: GNet text commands and unasked input.
+' GNet text commands and unasked input.
 Public Class GNetTextTests
     <Fact>
     Public Sub SendGNetCMDWithAndWithoutChecksums()

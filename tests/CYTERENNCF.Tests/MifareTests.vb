@@ -2,7 +2,7 @@ Imports Xunit
 Imports KeyType = CYTEREN.NCF.MifareReader.bKeyTypeConstants
 Imports Opt = CYTEREN.NCF.MifareReader.bMifareOptConstants
 
-' Jobs 12 to 18: MifareReader on the reader stand-in's MIFARE Classic 1K card (serial 1A2B3C4D).
+' MifareReader on the reader stand-in's MIFARE Classic 1K card (serial 1A2B3C4D).
 Public Class MifareTests
     Private Const SERIAL As Integer = &H1A2B3C4D
     Private Const NEW_KEY As String = "FF FF FF FF FF FF"

@@ -3,7 +3,7 @@ Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' Job 2: the COM port list read from HKLM\Drivers\Active, as the handheld's drivers leave it.
+' The COM port list read from HKLM\Drivers\Active, as the handheld's drivers leave it.
 Public Class PortListTests
     Implements IDisposable
 

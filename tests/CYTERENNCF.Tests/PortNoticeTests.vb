@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.WindowsCE.Forms
 Imports Xunit
 
-' Job 3: the test plays the OS and broadcasts WM_DEVICECHANGE with a DEV_BROADCAST_PORT.
+' The test plays the OS and broadcasts WM_DEVICECHANGE with a DEV_BROADCAST_PORT.
 Public Class PortNoticeTests
     Private Const WM_DEVICECHANGE As Integer = &H219
     Friend Const DBT_DEVICEARRIVAL As Integer = &H8000

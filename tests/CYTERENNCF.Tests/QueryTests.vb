@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 4: GNetPlus commands and their error codes, on the reader stand-in.
+' GNetPlus commands and their error codes, on the reader stand-in.
 Public Class QueryTests
     <Fact>
     Public Sub QueryReadsAckDataAndReportsNakCodes()

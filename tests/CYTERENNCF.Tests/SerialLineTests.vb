@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 1: the comm control itself, with GNetEvent_None so that every byte is raw input.
+' The comm control itself, with GNetEvent_None so that every byte is raw input.
 Public Class SerialLineTests
     <Fact>
     Public Sub SettingsAndHandshakingReadBackWhatWasSet()

@@ -5,7 +5,7 @@ Imports CYTEREN.NCF.Network.clsNetworkAdapters
 Imports Microsoft.Win32
 Imports Xunit
 
-' Jobs 19 to 21: this machine's network interfaces through clsNetworkAdapters, on the Iphlpapi and
+' This machine's network interfaces through clsNetworkAdapters, on the Iphlpapi and
 ' device power stand-ins, in the low-address Mono host that test.sh puts first on PATH.
 Public Class AdapterTests
     ' The handheld's power-state key, where the adapters' device class is found.

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Job 22: the handheld's WLAN radio through modHPiPAQ, on the stand-in utility library.
+' The handheld's WLAN radio through modHPiPAQ, on the stand-in utility library.
 Public Class WlanRadioTests
     <Fact>
     Public Sub RadioSwitchesOffAndOnAgain()

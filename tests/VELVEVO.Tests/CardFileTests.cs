@@ -4,7 +4,7 @@ using Xunit;
 
 namespace VELVEVO.Tests
 {
-    // Jobs 23, 24 (RDINTv2 parts) and 34 to 37: card files and purses by MAID through RDINTv2.
+    // RDINTv2's reader control and card opening, and card files and purses by MAID.
     public class CardFileTests
     {
         const byte Port = 0;

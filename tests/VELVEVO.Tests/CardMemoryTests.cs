@@ -3,7 +3,7 @@ using Xunit;
 
 namespace VELVEVO.Tests
 {
-    // Jobs 25, 26 and 32: MIFARE One blocks, keys and purses; ST chips.
+    // MIFARE One blocks, keys and purses; ST chips.
     public class CardMemoryTests
     {
         const byte Port = 0;

@@ -14,7 +14,7 @@ namespace VELVEVO.Tests
             => testCases.OrderBy(t => t.TestMethod.Method.Name);
     }
 
-    // Jobs 29 and 30: the ISO15693 tag through RDINTnon and through the TI forms. The TI test
+    // The ISO15693 tag through RDINTnon and through the TI forms. The TI test
     // kills the one tag of the stand-in, so it runs last.
     [TestCaseOrderer("VELVEVO.Tests.ByName", "VELVEVO.Tests")]
     public class Iso15693Tests

@@ -5,7 +5,8 @@ using Xunit;
 
 namespace VELVEVO.Tests
 {
-    // Jobs 23, 24, 27, 28 and 33 through RDINTnon, on the stand-in SDK library (one reader, port 0).
+    // Reader control, card opening, Ultralight, keypad and returned data through RDINTnon, on the
+    // stand-in SDK library (one reader, port 0).
     public class ReaderTests
     {
         const byte Port = 0;
