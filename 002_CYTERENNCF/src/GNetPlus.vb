@@ -1752,7 +1752,7 @@ Public Class GNetPlus
             iLen = GetSize()
             ' Subtracting 5 leaves the data length. For example, a 9-byte frame holds 4 data
             ' bytes.
-            If iLen > 5 Then iLen = iLen - 5
+            If iLen > GNETPACKAGE_NODATASIZE Then iLen = iLen - GNETPACKAGE_NODATASIZE
             Value = Nothing
             If iLen > 0 Then
                 ReDim oBuffer(iLen - 1)
@@ -1826,7 +1826,7 @@ Public Class GNetPlus
             If Value Is Nothing Then 'byte[] = null
                 'just copy data in replay buffer
                 iSize = Me.GetSize()
-                If iSize > 5 Then iSize -= 5
+                If iSize > GNETPACKAGE_NODATASIZE Then iSize -= GNETPACKAGE_NODATASIZE
                 If iSize > 0 Then ReDim Value(iSize - 1)
             Else
                 iSize = Value.Length
@@ -1844,13 +1844,13 @@ Public Class GNetPlus
             If iLength > 0 Then
                 Array.Clear(Value, iStart, iLength)
                 'Get the reply value, then dump buffer and sync the buffer pointer
-                If (3 + iLength) < UBound Then
+                If (GNETPACKAGE_DATA + iLength) < UBound Then
                     'Get Reply command
-                    Array.Copy(Buffer, 3, Value, iStart, iLength)
+                    Array.Copy(Buffer, GNETPACKAGE_DATA, Value, iStart, iLength)
                     m_bLostByte = False
                     bRet = True
                 ElseIf UBound >= 5 Then
-                    Array.Copy(Buffer, 3, Value, iStart, UBound - 3 - 1)
+                    Array.Copy(Buffer, GNETPACKAGE_DATA, Value, iStart, UBound - GNETPACKAGE_DATA - 1)
                 End If
             ElseIf iLength = 0 Then 'Write Nothing
                 m_bLostByte = False
@@ -1870,7 +1870,7 @@ Public Class GNetPlus
             Dim iLen As Integer
 
             bRet = Me.GNetCopyTo(Value, iStart, iLength)
-            iLen = Buffer(2) - iStart
+            iLen = Buffer(GNETPACKAGE_LENGTH) - iStart
             If iLen > 1 Then Array.Reverse(Value, iStart, iLen)
 
             Return bRet
@@ -1881,7 +1881,7 @@ Public Class GNetPlus
             Dim oBuffer() As Byte
 
             iLen = GetSize()
-            If iLen > 5 Then iLen = iLen - 5
+            If iLen > GNETPACKAGE_NODATASIZE Then iLen = iLen - GNETPACKAGE_NODATASIZE
             Value = Nothing
             If iLen > 0 Then
                 ReDim oBuffer(iLen - 1)
@@ -2179,7 +2179,7 @@ Public Class GNetPlus
                         Dim iErrCode As Integer 'unknown type due to more data type feature
 
                         'Process Data Query
-                        m_bCurAddr = m_tGNetPlus.oPackage.Buffer(0)
+                        m_bCurAddr = m_tGNetPlus.oPackage.Buffer(GNETPACKAGE_ADDR)
 
                         m_oGNetPlusReply.Clear() 'clear last reply value
                         ' The package size minus the 5 header and CRC bytes is the data length.
@@ -2189,9 +2189,9 @@ Public Class GNetPlus
                             m_tGNetPlus.oPackage.GNetCopyTo(m_oGNetPlusReply.Buffer, m_oGNetPlusReply.LBound, iDataSize)
                         End If
 
-                        If m_tGNetPlus.oPackage.Buffer(1) = GNet_ACK Then 'check ACK
+                        If m_tGNetPlus.oPackage.Buffer(GNETPACKAGE_FUNCTION) = GNet_ACK Then 'check ACK
                             bResult = True 'Success
-                        ElseIf (m_tGNetPlus.oPackage.Buffer(1) = GNet_NAK) Then 'check NAK
+                        ElseIf (m_tGNetPlus.oPackage.Buffer(GNETPACKAGE_FUNCTION) = GNet_NAK) Then 'check NAK
                             ' The NAK data is read into an Integer. A one-byte error code lands in
                             ' the low byte and the rest stay zero, so it maps straight onto
                             ' GNetErrorConstants.
@@ -3000,17 +3000,17 @@ Public Class GNetPlus
                                     ' complete at length + 5 bytes. For example, a length byte of
                                     ' 2 completes the frame at 7 bytes, and the CRC covers the
                                     ' first 5 of them.
-                                    If iSize > 2 Then
-                                        iDataLen = m_oGNetBuffer.Buffer(2)
-                                        If iSize >= iDataLen + 5 Then
-                                            iCRC16 = (CInt(m_oGNetBuffer.Buffer(3 + iDataLen)) << 8) + m_oGNetBuffer.Buffer(iDataLen + 3 + 1)
+                                    If iSize > GNETPACKAGE_LENGTH Then
+                                        iDataLen = m_oGNetBuffer.Buffer(GNETPACKAGE_LENGTH)
+                                        If iSize >= iDataLen + GNETPACKAGE_NODATASIZE Then
+                                            iCRC16 = (CInt(m_oGNetBuffer.Buffer(GNETPACKAGE_DATA + iDataLen)) << 8) + m_oGNetBuffer.Buffer(iDataLen + GNETPACKAGE_DATA + 1)
                                             bCRCOK = False
                                             If GNetCRC16(m_oGNetBuffer.Buffer, iSize - 2, 0) = iCRC16 Then bCRCOK = True
 
                                             ' Event frames only raise OnGNetPlus, and only with a
                                             ' good CRC. They never replace a reply that a Query is
                                             ' waiting for.
-                                            If m_oGNetBuffer.Buffer(1) = GNet_EVN Then
+                                            If m_oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION) = GNet_EVN Then
                                                 If bCRCOK Then
                                                     m_oGNetBuffer.GNetCopyTo(iEvent)
                                                     RaiseEvent OnGNetPlus(iEvent)
