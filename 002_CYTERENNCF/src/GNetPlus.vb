@@ -1043,7 +1043,7 @@ Public Class GNetPlus
                             If szNotMatchPort.Length = 0 OrElse _
                                     (InStr(szNotMatchPort, "!" + sClass, CompareMethod.Text) <= 0) Then
                                 If szMatchPort.Length > 0 Then
-                                    bEnable = Convert.ToBoolean(InStr(szMatchPort, sClass, CompareMethod.Text) > 0)
+                                    bEnable = InStr(szMatchPort, sClass, CompareMethod.Text) > 0
                                 Else
                                     bEnable = True
                                 End If
@@ -1337,9 +1337,7 @@ Public Class GNetPlus
 
     Public Property DTREnable() As Boolean
         Get
-            Dim iDTREnable As Boolean = False
-            iDTREnable = m_oSerialPort.DtrEnable
-            Return iDTREnable
+            Return m_oSerialPort.DtrEnable
         End Get
         Set(ByVal [Value] As Boolean)
             m_oLastError = Nothing
@@ -1639,9 +1637,7 @@ Public Class GNetPlus
 
     Public Property RTSEnable() As Boolean
         Get
-            Dim iRTSEnable As Boolean = False
-            iRTSEnable = (m_oSerialPort.RtsEnable)
-            Return iRTSEnable
+            Return m_oSerialPort.RtsEnable
         End Get
         Set(ByVal [Value] As Boolean)
             m_oLastError = Nothing
@@ -1721,7 +1717,6 @@ Public Class GNetPlus
             Return 0
         End Get
         Set(ByVal [Value] As Integer)
-            Dim i As Integer = [Value]
             'Do nothing
         End Set
     End Property
@@ -2658,7 +2653,6 @@ Public Class GNetPlus
     End Function
 
     Public Function AddRecord(ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Dim oBuffer As New GNetBuffer()
         AddRecord = False
 
         ' With nothing to send, it fails with IDS_GNET_ERR_OUTOFSIZE and sends nothing.
