@@ -359,7 +359,7 @@ Public Class GNetPlus
 
         ''' <summary>
         ''' Like Take, but leaves the bytes in place. When fewer bytes are buffered than asked for,
-        ''' it copies what there is, returns False and leaves LostByte True for m_bCheckLostByte. An
+        ''' it copies what there is, returns False and leaves LostByte True for CheckLostByte. An
         ''' empty request returns True.
         ''' </summary>
         Public Overloads Function CopyTo(ByRef Value() As Byte, ByVal iStart As Integer, ByVal iLength As Integer) As Boolean
@@ -460,17 +460,17 @@ Public Class GNetPlus
                             oMsg.LParam, GetType(DEV_BROADCAST_PORT)), DEV_BROADCAST_PORT)
                             If (.DBCP_DeviceType = DBT_DEVTYP_PORT) Then
                                 Dim iPos As Integer
-                                Dim iChar As Char
+                                Dim chName As Char
                                 Dim i As Integer
                                 'get prot name
                                 If .DBCP_Size > 14 Then
                                     For i = 1 To 7
                                         iPos = 11 + i
                                         If iPos >= .DBCP_Size Then Exit For
-                                        iChar = Choose(i, .DBCP_Name, .DBCP_Name2, _
+                                        chName = Choose(i, .DBCP_Name, .DBCP_Name2, _
                                             .DBCP_Name3, .DBCP_Name4, .DBCP_Name5, .DBCP_Name6, .DBCP_Name7)
-                                        If iChar = vbNullChar Then Exit For
-                                        szDevice = szDevice & iChar
+                                        If chName = vbNullChar Then Exit For
+                                        szDevice = szDevice & chName
                                     Next i
                                 End If
 
@@ -830,24 +830,24 @@ Public Class GNetPlus
     End Function
 
     Public Function EnumCommPort(ByVal Index As Integer, ByVal PortFilter As String) As String
-        Dim iRet As String = Nothing
+        Dim szRet As String = Nothing
         If Index = 0 Then
             If m_bSkipListPorts = False Then Me.NumOfPorts(PortFilter)
             m_bSkipListPorts = False
         End If
         ' For example, Format(3, "COM0") gives "COM3".
-        If Index < m_iPortsCount Then iRet = Format(m_nPorts(Index), "COM0")
-        Return iRet
+        If Index < m_iPortsCount Then szRet = Format(m_nPorts(Index), "COM0")
+        Return szRet
     End Function
 
     Public Function EnumCommPort(ByVal Index As Integer) As String
-        Dim iRet As String = Nothing
+        Dim szRet As String = Nothing
         If Index = 0 Then
             If m_bSkipListPorts = False Then Me.NumOfPorts()
             m_bSkipListPorts = False
         End If
-        If Index < m_iPortsCount Then iRet = Format(m_nPorts(Index), "COM0")
-        Return iRet
+        If Index < m_iPortsCount Then szRet = Format(m_nPorts(Index), "COM0")
+        Return szRet
     End Function
 
     Public Function CommPortClass(ByVal CommPort As Integer) As String
@@ -1097,99 +1097,99 @@ Public Class GNetPlus
     ''' when there is one.
     ''' </summary>
     Public Function GNetErrorCodeStr() As String
-        Dim iStr As String
+        Dim szError As String
         Select Case m_iGNetErrorCode
-            Case GNetErrorConstants.IDS_MF_ERR_OK : iStr = Nothing
-            Case GNetErrorConstants.IDS_MF_ERR_CRCNZ : iStr = "CRC Not Zero"
-            Case GNetErrorConstants.IDS_MF_ERR_CRC : iStr = "CRC Error"
-            Case GNetErrorConstants.IDS_MF_ERR_EMPTY : iStr = "Empty"
-            Case GNetErrorConstants.IDS_MF_ERR_AUTH : iStr = "Authentication Error"
-            Case GNetErrorConstants.IDS_MF_ERR_PTY : iStr = "Parity Error"
-            Case GNetErrorConstants.IDS_MF_ERR_CODE : iStr = "Code Error"
-            Case GNetErrorConstants.IDS_MF_ERR_UNKNOWN : iStr = "Unknown"
-            Case GNetErrorConstants.IDS_MF_ERR_SERNR : iStr = "Sernr Error"
-            Case GNetErrorConstants.IDS_MF_ERR_KEY : iStr = "Key Error"
-            Case GNetErrorConstants.IDS_MF_ERR_NOAUTH : iStr = "Not Authenticate Error"
-            Case GNetErrorConstants.IDS_MF_ERR_BITCOUNT : iStr = "Bit Count Error"
-            Case GNetErrorConstants.IDS_MF_ERR_BYTECOUNT : iStr = "Byte Count Error"
-            Case GNetErrorConstants.IDS_MF_ERR_IDLE : iStr = "Idle"
-            Case GNetErrorConstants.IDS_MF_ERR_TRANSFER : iStr = "Transfer Error"
-            Case GNetErrorConstants.IDS_MF_ERR_WRITE : iStr = "Write Error"
-            Case GNetErrorConstants.IDS_MF_ERR_INCR : iStr = "Increment Error"
-            Case GNetErrorConstants.IDS_MF_ERR_DECR : iStr = "Decrement Error"
-            Case GNetErrorConstants.IDS_MF_ERR_READ : iStr = "Read Error"
-            Case GNetErrorConstants.IDS_MF_ERR_ORVERFLOW : iStr = "Overflow"
-            Case GNetErrorConstants.IDS_MF_ERR_POLLING : iStr = "Polling"
-            Case GNetErrorConstants.IDS_MF_ERR_FRAMING : iStr = "Framing Error"
-            Case GNetErrorConstants.IDS_MF_ERR_ACCESS : iStr = "Access Error"
-            Case GNetErrorConstants.IDS_MF_ERR_UNKNOWNCMD : iStr = "Unknown Command"
-            Case GNetErrorConstants.IDS_MF_ERR_COLLISION : iStr = "Collision Error"
-            Case GNetErrorConstants.IDS_MF_ERR_INIT : iStr = "Initialize Error"
-            Case GNetErrorConstants.IDS_MF_ERR_INTERFACE : iStr = "Interface Error"
-            Case GNetErrorConstants.IDS_MF_ERR_TIMEOUT : iStr = "Access Timeout"
-            Case GNetErrorConstants.IDS_MF_ERR_NOBIT : iStr = "No Bit Wise Anticollision"
-            Case GNetErrorConstants.IDS_MF_ERR_MFUNKNOWN : iStr = "Unknown"
-            Case GNetErrorConstants.IDS_MF_ERR_QUIT : iStr = "Quit"
-            Case GNetErrorConstants.IDS_MF_ERR_NOTAG : iStr = "No Tag Error"
-            Case GNetErrorConstants.IDS_MF_ERR_CHKFAILED : iStr = "Check Failed"
-            Case GNetErrorConstants.IDS_MF_ERR_COMP : iStr = "Check Comp Error"
-            Case GNetErrorConstants.IDS_MF_ERR_RXBUFOVER : iStr = "Receive Buffer Overflow"
-            Case GNetErrorConstants.IDS_MF_ERR_SENDNR : iStr = "Send Byte NR"
-            Case GNetErrorConstants.IDS_MF_ERR_TXBUFOVER : iStr = "Transmit Buffer Overflow"
-            Case GNetErrorConstants.IDS_MF_ERR_BAUDRATE : iStr = "Baudrate Not Support"
-            Case GNetErrorConstants.IDS_MF_ERR_BAUD_REQ : iStr = "Same Baudrate Required"
-            Case GNetErrorConstants.IDS_MF_ERR_PARAM : iStr = "Wrong Parameter Value"
-            Case GNetErrorConstants.IDS_MF_ERR_BREAK : iStr = "Break"
-            Case GNetErrorConstants.IDS_MF_ERR_NY_IMP : iStr = "NY Implemented"
-            Case GNetErrorConstants.IDS_MF_ERR_NORC500 : iStr = "No Mifare RC500"
-            Case GNetErrorConstants.IDS_MF_ERR_RC500NOTAUTH : iStr = "Mifrare RC500 Not Authenticate"
-            Case GNetErrorConstants.IDS_MF_ERR_DESMODE : iStr = "Wrong DES Mode"
-            Case GNetErrorConstants.IDS_MF_ERR_HOSTAUTH : iStr = "Host Authenticate Failed"
-            Case GNetErrorConstants.IDS_MF_ERR_LOADMODE : iStr = "Wrong Load Mode"
-            Case GNetErrorConstants.IDS_MF_ERR_DESKEY : iStr = "Wrong DES Key"
-            Case GNetErrorConstants.IDS_MF_ERR_KEYLOAD : iStr = "Key Load Failed"
-            Case GNetErrorConstants.IDS_MF_ERR_FIFOBUF : iStr = "FIFO Buffer Error"
-            Case GNetErrorConstants.IDS_MF_ERR_ADDRESS : iStr = "Address Error"
-            Case GNetErrorConstants.IDS_MF_ERR_DES_KEYLOAD : iStr = "DES Key Load Failed"
-            Case GNetErrorConstants.IDS_MF_ERR_SEL_CNT : iStr = "Wrong Select CNT"
-            Case GNetErrorConstants.IDS_MF_ERR_TESTMODE : iStr = "Wrong Test Mode"
-            Case GNetErrorConstants.IDS_MF_ERR_TEST : iStr = "Test Failed"
-            Case GNetErrorConstants.IDS_MF_ERR_TIMEOUTCOUNT : iStr = "Timeout Count Error"
-            Case GNetErrorConstants.IDS_MF_ERR_CMDABORT : iStr = "Command Abort"
-            Case GNetErrorConstants.IDS_MF_ERR_INVALID_BASE : iStr = "Invalid Base"
-            Case GNetErrorConstants.IDS_MF_ERR_RC500_RESET : iStr = "Mifare RC500 Reset"
-            Case GNetErrorConstants.IDS_MF_ERR_WRONG_VALUE : iStr = "Wrong Value"
-            Case GNetErrorConstants.IDS_MF_ERR_VALUE : iStr = "Value Error"
-            Case GNetErrorConstants.IDS_MF_ERR_SAK : iStr = "SAK Error"
-            Case GNetErrorConstants.IDS_MF_ERR_DENY : iStr = "Deny"
-            Case GNetErrorConstants.IDS_MF_ERR_ILLEGAL : iStr = "Illegal"
-            Case GNetErrorConstants.IDS_MF_ERR_OVERRUN : iStr = "Overrun"
-            Case GNetErrorConstants.IDS_MF_ERR_CRC_ERROR : iStr = "CRC Error"
-            Case GNetErrorConstants.IDS_MF_ERR_OUTOFMEM : iStr = "Out of memory"
-            Case GNetErrorConstants.IDS_MF_ERR_OUTOFRANGE : iStr = "Out of range"
-            Case GNetErrorConstants.IDS_MF_ERR_UNKNOWN_ERROR : iStr = "Unknown"
+            Case GNetErrorConstants.IDS_MF_ERR_OK : szError = Nothing
+            Case GNetErrorConstants.IDS_MF_ERR_CRCNZ : szError = "CRC Not Zero"
+            Case GNetErrorConstants.IDS_MF_ERR_CRC : szError = "CRC Error"
+            Case GNetErrorConstants.IDS_MF_ERR_EMPTY : szError = "Empty"
+            Case GNetErrorConstants.IDS_MF_ERR_AUTH : szError = "Authentication Error"
+            Case GNetErrorConstants.IDS_MF_ERR_PTY : szError = "Parity Error"
+            Case GNetErrorConstants.IDS_MF_ERR_CODE : szError = "Code Error"
+            Case GNetErrorConstants.IDS_MF_ERR_UNKNOWN : szError = "Unknown"
+            Case GNetErrorConstants.IDS_MF_ERR_SERNR : szError = "Sernr Error"
+            Case GNetErrorConstants.IDS_MF_ERR_KEY : szError = "Key Error"
+            Case GNetErrorConstants.IDS_MF_ERR_NOAUTH : szError = "Not Authenticate Error"
+            Case GNetErrorConstants.IDS_MF_ERR_BITCOUNT : szError = "Bit Count Error"
+            Case GNetErrorConstants.IDS_MF_ERR_BYTECOUNT : szError = "Byte Count Error"
+            Case GNetErrorConstants.IDS_MF_ERR_IDLE : szError = "Idle"
+            Case GNetErrorConstants.IDS_MF_ERR_TRANSFER : szError = "Transfer Error"
+            Case GNetErrorConstants.IDS_MF_ERR_WRITE : szError = "Write Error"
+            Case GNetErrorConstants.IDS_MF_ERR_INCR : szError = "Increment Error"
+            Case GNetErrorConstants.IDS_MF_ERR_DECR : szError = "Decrement Error"
+            Case GNetErrorConstants.IDS_MF_ERR_READ : szError = "Read Error"
+            Case GNetErrorConstants.IDS_MF_ERR_ORVERFLOW : szError = "Overflow"
+            Case GNetErrorConstants.IDS_MF_ERR_POLLING : szError = "Polling"
+            Case GNetErrorConstants.IDS_MF_ERR_FRAMING : szError = "Framing Error"
+            Case GNetErrorConstants.IDS_MF_ERR_ACCESS : szError = "Access Error"
+            Case GNetErrorConstants.IDS_MF_ERR_UNKNOWNCMD : szError = "Unknown Command"
+            Case GNetErrorConstants.IDS_MF_ERR_COLLISION : szError = "Collision Error"
+            Case GNetErrorConstants.IDS_MF_ERR_INIT : szError = "Initialize Error"
+            Case GNetErrorConstants.IDS_MF_ERR_INTERFACE : szError = "Interface Error"
+            Case GNetErrorConstants.IDS_MF_ERR_TIMEOUT : szError = "Access Timeout"
+            Case GNetErrorConstants.IDS_MF_ERR_NOBIT : szError = "No Bit Wise Anticollision"
+            Case GNetErrorConstants.IDS_MF_ERR_MFUNKNOWN : szError = "Unknown"
+            Case GNetErrorConstants.IDS_MF_ERR_QUIT : szError = "Quit"
+            Case GNetErrorConstants.IDS_MF_ERR_NOTAG : szError = "No Tag Error"
+            Case GNetErrorConstants.IDS_MF_ERR_CHKFAILED : szError = "Check Failed"
+            Case GNetErrorConstants.IDS_MF_ERR_COMP : szError = "Check Comp Error"
+            Case GNetErrorConstants.IDS_MF_ERR_RXBUFOVER : szError = "Receive Buffer Overflow"
+            Case GNetErrorConstants.IDS_MF_ERR_SENDNR : szError = "Send Byte NR"
+            Case GNetErrorConstants.IDS_MF_ERR_TXBUFOVER : szError = "Transmit Buffer Overflow"
+            Case GNetErrorConstants.IDS_MF_ERR_BAUDRATE : szError = "Baudrate Not Support"
+            Case GNetErrorConstants.IDS_MF_ERR_BAUD_REQ : szError = "Same Baudrate Required"
+            Case GNetErrorConstants.IDS_MF_ERR_PARAM : szError = "Wrong Parameter Value"
+            Case GNetErrorConstants.IDS_MF_ERR_BREAK : szError = "Break"
+            Case GNetErrorConstants.IDS_MF_ERR_NY_IMP : szError = "NY Implemented"
+            Case GNetErrorConstants.IDS_MF_ERR_NORC500 : szError = "No Mifare RC500"
+            Case GNetErrorConstants.IDS_MF_ERR_RC500NOTAUTH : szError = "Mifrare RC500 Not Authenticate"
+            Case GNetErrorConstants.IDS_MF_ERR_DESMODE : szError = "Wrong DES Mode"
+            Case GNetErrorConstants.IDS_MF_ERR_HOSTAUTH : szError = "Host Authenticate Failed"
+            Case GNetErrorConstants.IDS_MF_ERR_LOADMODE : szError = "Wrong Load Mode"
+            Case GNetErrorConstants.IDS_MF_ERR_DESKEY : szError = "Wrong DES Key"
+            Case GNetErrorConstants.IDS_MF_ERR_KEYLOAD : szError = "Key Load Failed"
+            Case GNetErrorConstants.IDS_MF_ERR_FIFOBUF : szError = "FIFO Buffer Error"
+            Case GNetErrorConstants.IDS_MF_ERR_ADDRESS : szError = "Address Error"
+            Case GNetErrorConstants.IDS_MF_ERR_DES_KEYLOAD : szError = "DES Key Load Failed"
+            Case GNetErrorConstants.IDS_MF_ERR_SEL_CNT : szError = "Wrong Select CNT"
+            Case GNetErrorConstants.IDS_MF_ERR_TESTMODE : szError = "Wrong Test Mode"
+            Case GNetErrorConstants.IDS_MF_ERR_TEST : szError = "Test Failed"
+            Case GNetErrorConstants.IDS_MF_ERR_TIMEOUTCOUNT : szError = "Timeout Count Error"
+            Case GNetErrorConstants.IDS_MF_ERR_CMDABORT : szError = "Command Abort"
+            Case GNetErrorConstants.IDS_MF_ERR_INVALID_BASE : szError = "Invalid Base"
+            Case GNetErrorConstants.IDS_MF_ERR_RC500_RESET : szError = "Mifare RC500 Reset"
+            Case GNetErrorConstants.IDS_MF_ERR_WRONG_VALUE : szError = "Wrong Value"
+            Case GNetErrorConstants.IDS_MF_ERR_VALUE : szError = "Value Error"
+            Case GNetErrorConstants.IDS_MF_ERR_SAK : szError = "SAK Error"
+            Case GNetErrorConstants.IDS_MF_ERR_DENY : szError = "Deny"
+            Case GNetErrorConstants.IDS_MF_ERR_ILLEGAL : szError = "Illegal"
+            Case GNetErrorConstants.IDS_MF_ERR_OVERRUN : szError = "Overrun"
+            Case GNetErrorConstants.IDS_MF_ERR_CRC_ERROR : szError = "CRC Error"
+            Case GNetErrorConstants.IDS_MF_ERR_OUTOFMEM : szError = "Out of memory"
+            Case GNetErrorConstants.IDS_MF_ERR_OUTOFRANGE : szError = "Out of range"
+            Case GNetErrorConstants.IDS_MF_ERR_UNKNOWN_ERROR : szError = "Unknown"
             Case GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                 If m_oLastError Is Nothing Then
-                    iStr = "Unknown Error"
+                    szError = "Unknown Error"
                 Else
-                    iStr = "Unknown Error(" & m_oLastError.ToString & ")"
+                    szError = "Unknown Error(" & m_oLastError.ToString & ")"
                 End If
-            Case GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE : iStr = "Port Closed"
-            Case GNetErrorConstants.IDS_GNET_ERR_TIMEOUT : iStr = "Communication Timeout"
-            Case GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE : iStr = "Lost Bytes"
-            Case GNetErrorConstants.IDS_GNET_ERR_OUTOFSIZE : iStr = "Out Of Size"
-            Case GNetErrorConstants.IDS_GNET_ERR_GNETCHKERR : iStr = "GNetPlus CRC16/GNet CheckSum Error"
-            Case GNetErrorConstants.IDS_GNET_ERR_WAITCMDDONE : iStr = "Waiting the Command Finish"
-            Case GNetErrorConstants.IDS_GNET_ERR_USERCANCEL : iStr = "User Cancel"
+            Case GNetErrorConstants.IDS_GNET_ERR_PORTCLOSE : szError = "Port Closed"
+            Case GNetErrorConstants.IDS_GNET_ERR_TIMEOUT : szError = "Communication Timeout"
+            Case GNetErrorConstants.IDS_GNET_ERR_LOSTBYTE : szError = "Lost Bytes"
+            Case GNetErrorConstants.IDS_GNET_ERR_OUTOFSIZE : szError = "Out Of Size"
+            Case GNetErrorConstants.IDS_GNET_ERR_GNETCHKERR : szError = "GNetPlus CRC16/GNet CheckSum Error"
+            Case GNetErrorConstants.IDS_GNET_ERR_WAITCMDDONE : szError = "Waiting the Command Finish"
+            Case GNetErrorConstants.IDS_GNET_ERR_USERCANCEL : szError = "User Cancel"
             Case Else
                 If m_oLastError Is Nothing Then
-                    iStr = "Unknown"
+                    szError = "Unknown"
                 Else
-                    iStr = "Unknown(" & m_oLastError.ToString & ")"
+                    szError = "Unknown(" & m_oLastError.ToString & ")"
                 End If
         End Select
 
-        Return iStr
+        Return szError
     End Function
 
     Public Function GNetErrorCode() As GNetErrorConstants
@@ -1428,7 +1428,7 @@ Public Class GNetPlus
     ''' </summary>
     Public ReadOnly Property Input() As Object
         Get
-            Dim tmp As Object = Nothing
+            Dim oInput As Object = Nothing
             Dim bDataBuff() As Byte
 
             m_oLastError = Nothing
@@ -1452,7 +1452,7 @@ Public Class GNetPlus
                         If m_oRxBuffer.GetSize() > 0 Then ReDim bDataBuff(Math.Min(m_iInputLen, m_oRxBuffer.GetSize()) - 1)
                         m_oRxBuffer.Take(bDataBuff, 0, m_iInputLen)
                     End If
-                    tmp = bDataBuff
+                    oInput = bDataBuff
                 Else
                     Dim str As String = Nothing
                     If m_iInputLen = 0 Then
@@ -1460,13 +1460,13 @@ Public Class GNetPlus
                     Else
                         m_oRxBuffer.Take(str, m_iInputLen)
                     End If
-                    tmp = str
+                    oInput = str
                 End If
             Catch oEx As Exception
                 m_iGNetErrorCode = GNetErrorConstants.IDS_GNET_ERR_UNKNOWN
                 m_oLastError = oEx
             End Try
-            Return tmp
+            Return oInput
         End Get
     End Property
 
@@ -2082,7 +2082,7 @@ Public Class GNetPlus
                 iCRC16 = GNetCRC16(bData, iLength + 3, 1) 'iStar Include Length value
                 bData(4 + iLength) = CByte(iCRC16 >> 8)
                 bData(4 + iLength + 1) = CByte(iCRC16 And &HFF)
-                Dim bCommMonitor As CommMonitorTypeConstants = m_iCommMonitorType
+                Dim iCommMonitor As CommMonitorTypeConstants = m_iCommMonitorType
                 ' Each attempt resends the whole frame and clears the received flag. A Write
                 ' failure ends the retries at once.
                 For i = 1 To m_iGNetRetry
@@ -2098,14 +2098,14 @@ Public Class GNetPlus
                         'SendPackaget
                         m_oSerialPort.Write(bData, 0, bData.Length)
 
-                        If (bCommMonitor <> CommMonitorTypeConstants.comMonitorNone) Then
+                        If (iCommMonitor <> CommMonitorTypeConstants.comMonitorNone) Then
                             bMonData = New Byte((iLength + 5)) {}
-                            If (bCommMonitor And CommMonitorTypeConstants.comMonitorRAW) <> 0 Then
+                            If (iCommMonitor And CommMonitorTypeConstants.comMonitorRAW) <> 0 Then
                                 Array.Copy(bData, bMonData, bData.Length)
                                 RaiseEvent OnMonitor(CommMonitorTypeConstants.comMonitorRAW, _
                                     CommMonitorEventConstants.comEvOutput, bMonData)
                             End If
-                            If (bCommMonitor And CommMonitorTypeConstants.comMonitorGNetPlus) <> 0 Then
+                            If (iCommMonitor And CommMonitorTypeConstants.comMonitorGNetPlus) <> 0 Then
                                 Array.Copy(bData, bMonData, bData.Length)
                                 RaiseEvent OnMonitor(CommMonitorTypeConstants.comMonitorGNetPlus, _
                                     CommMonitorEventConstants.comEvOutput, bMonData)
@@ -2119,17 +2119,17 @@ Public Class GNetPlus
                     End Try
 
                     'Wait for reply until receive all data or timeout
-                    Dim dblPrev As Integer
+                    Dim iPrevTick As Integer
                     Dim iTimeOut As Integer
                     Dim iPrevCount As Integer
 
-                    dblPrev = Environment.TickCount
+                    iPrevTick = Environment.TickCount
                     iTimeOut = Me.GNetTimeout
                     iPrevCount = m_iDataReceivedCount
                     ' The timeout restarts each time new bytes arrive, so it bounds the silence
                     ' between bytes rather than the whole reply. The elapsed time is taken modulo
                     ' 2^32, so the test keeps working when TickCount wraps.
-                    Do While (((CLng(Environment.TickCount) - dblPrev) And &HFFFFFFFFL) <= iTimeOut) _
+                    Do While (((CLng(Environment.TickCount) - iPrevTick) And &HFFFFFFFFL) <= iTimeOut) _
                         AndAlso Not m_bGNetPlus_Cancel
                         Thread.Sleep(1)
                         'Force to check if ReceiveData
@@ -2147,7 +2147,7 @@ Public Class GNetPlus
                             m_oLastError = oEx
                         End Try
                         If iPrevCount <> m_iDataReceivedCount Then
-                            dblPrev = Environment.TickCount
+                            iPrevTick = Environment.TickCount
                             iPrevCount = m_iDataReceivedCount
                         Else
                             ' Lets posted receive messages, GNetCancel and the UI run while
@@ -2226,7 +2226,7 @@ Public Class GNetPlus
     ''' buffer that made the copy, m_tGNetPlus.oPackage or m_oGNetPlusReply, reports LostByte.
     ''' Always returns bResult unchanged.
     ''' </summary>
-    Private Function m_bCheckLostByte(ByVal bResult As Boolean) As Boolean
+    Private Function CheckLostByte(ByVal bResult As Boolean) As Boolean
         If ((Not bResult) _
         And m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK _
         And (m_tGNetPlus.oPackage.LostByte Or m_oGNetPlusReply.LostByte)) Then
@@ -2237,23 +2237,23 @@ Public Class GNetPlus
     End Function
 
     Public Function GetReplyValue(ByRef Value As Byte) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iStart As Integer = 0) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value, iStart, iLength))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value, iStart, iLength))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Short) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As Integer) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValue(ByRef Value As String) As Boolean
-        Return m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+        Return CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
     End Function
 
     Public Function GetReplyValueSize() As Integer
@@ -2272,7 +2272,7 @@ Public Class GNetPlus
         If Query(0, Addr) Then
             iVersion = 0
             ' iVersion takes the first two data bytes as a Short in BitConverter order.
-            m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(iVersion))
+            CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(iVersion))
             If m_oGNetPlusReply.GetSize() > 1 Then 'There is reply value
                 Dim b() As Byte = New Byte(1) {}
                 m_oGNetPlusReply.CopyTo(b)
@@ -2334,7 +2334,7 @@ Public Class GNetPlus
             ' Seven bytes in the order of the GNETTIME_ constants: second, minute, hour, day of
             ' week, day, month, year.
             ReDim bTime(6) 'Time define
-            If m_bCheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(bTime)) Then
+            If CheckLostByte(m_tGNetPlus.oPackage.GNetCopyTo(bTime)) Then
                 ' Hex of a BCD byte gives back its decimal digits. For example, year byte &H24
                 ' gives Hex(&H2024) = "2024". The year/month/day string is parsed by
                 ' Convert.ToDateTime using the current culture.
@@ -2382,7 +2382,7 @@ Public Class GNetPlus
         Dim bResult As Boolean = False 'Default is failed
 
         If Me.GetRegister(iAddr, Nothing, 1, 0) Then
-            bResult = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResult = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
         Return bResult
     End Function
@@ -2391,7 +2391,7 @@ Public Class GNetPlus
         Dim bResult As Boolean = False 'Default is failed
 
         If Me.GetRegister(iAddr, Nothing, 2, 0) Then
-            bResult = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            bResult = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
         Return bResult
     End Function
@@ -2399,14 +2399,14 @@ Public Class GNetPlus
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As Integer) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, 4, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As Long) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, 8, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
@@ -2417,14 +2417,14 @@ Public Class GNetPlus
         ' length. Nothing or "" fails with IDS_GNET_ERR_OUTOFSIZE.
         If (Value Is Nothing) Then iLen = 0 Else iLen = Value.Length
         If Me.GetRegister(iAddr, Nothing, iLen, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
     Public Function GetRegister(ByVal iAddr As Integer, ByRef Value As String, ByVal iLength As Integer) As Boolean
         GetRegister = False
         If Me.GetRegister(iAddr, Nothing, iLength, 0) Then
-            GetRegister = m_bCheckLostByte(m_oGNetPlusReply.CopyTo(Value))
+            GetRegister = CheckLostByte(m_oGNetPlusReply.CopyTo(Value))
         End If
     End Function
 
@@ -2469,7 +2469,7 @@ Public Class GNetPlus
                 If Query(9, oBuffer, -1, 0) Then
                     ' Each block lands at its own offset in the local buffer, building up the
                     ' whole read.
-                    If m_bCheckLostByte( _
+                    If CheckLostByte( _
                         m_tGNetPlus.oPackage.GNetCopyTo(oGNetPlusReply.Buffer, (iLoopBlock), iBlockSize) _
                     ) Then
                         'CopyToBlock To reply Value
@@ -2591,7 +2591,7 @@ Public Class GNetPlus
 
         'Send CMD
         If Query(11) Then
-            m_bCheckLostByte(m_tGNetPlus.oPackage.GNetRevCopyTo(iCount))
+            CheckLostByte(m_tGNetPlus.oPackage.GNetRevCopyTo(iCount))
         End If
         Return iCount
     End Function
@@ -2688,7 +2688,7 @@ Public Class GNetPlus
         Dim bMonData() As Byte
         Dim i As Integer
         Dim szRet As String = Nothing
-        Dim bCommMonitor As CommMonitorTypeConstants
+        Dim iCommMonitor As CommMonitorTypeConstants
 
         m_iBusy += 1
         m_iGNetErrorCode = GNetErrorConstants.IDS_MF_ERR_OK
@@ -2722,7 +2722,7 @@ Public Class GNetPlus
 
                 'Get Monitor type 
 
-                bCommMonitor = m_iCommMonitorType
+                iCommMonitor = m_iCommMonitorType
                 For i = 1 To m_iGNetRetry
                     m_tGNet.bReceived = False
                     ' Tells the receiver to check and strip the reply's trailing checksum digits.
@@ -2734,14 +2734,14 @@ Public Class GNetPlus
                     If m_oSerialPort.IsOpen Then
                         Try
                             m_oSerialPort.Write(bDataBuffer, 0, bDataBuffer.Length)
-                            If (bCommMonitor <> CommMonitorTypeConstants.comMonitorNone) Then
+                            If (iCommMonitor <> CommMonitorTypeConstants.comMonitorNone) Then
                                 bMonData = New Byte((bDataBuffer.Length - 1)) {}
-                                If (bCommMonitor And CommMonitorTypeConstants.comMonitorRAW) <> 0 Then
+                                If (iCommMonitor And CommMonitorTypeConstants.comMonitorRAW) <> 0 Then
                                     Array.Copy(bDataBuffer, bMonData, bDataBuffer.Length)
                                     RaiseEvent OnMonitor(CommMonitorTypeConstants.comMonitorRAW, _
                                         CommMonitorEventConstants.comEvOutput, bMonData)
                                 End If
-                                If (bCommMonitor And CommMonitorTypeConstants.comMonitorGNet) <> 0 Then
+                                If (iCommMonitor And CommMonitorTypeConstants.comMonitorGNet) <> 0 Then
                                     Array.Copy(bDataBuffer, bMonData, bDataBuffer.Length)
                                     RaiseEvent OnMonitor(CommMonitorTypeConstants.comMonitorGNet, _
                                         CommMonitorEventConstants.comEvOutput, bMonData)
@@ -2758,15 +2758,15 @@ Public Class GNetPlus
                         Exit For
                     End If
 
-                    Dim dblPrev As Integer
+                    Dim iPrevTick As Integer
                     Dim iTimeOut As Integer
                     Dim iPrevCount As Integer
 
-                    dblPrev = Environment.TickCount
+                    iPrevTick = Environment.TickCount
                     iTimeOut = Me.GNetTimeout
                     iPrevCount = m_iDataReceivedCount
                     Do While ( _
-                        ((CLng(Environment.TickCount) - dblPrev) And &HFFFFFFFFL) <= iTimeOut) _
+                        ((CLng(Environment.TickCount) - iPrevTick) And &HFFFFFFFFL) <= iTimeOut) _
                         AndAlso Not m_bGNet_Cancel
                         Thread.Sleep(1)
                         'Force to check if ReceiveData
@@ -2787,7 +2787,7 @@ Public Class GNetPlus
                         End Try
 
                         If (iPrevCount <> m_iDataReceivedCount) Then
-                            dblPrev = Environment.TickCount
+                            iPrevTick = Environment.TickCount
                             iPrevCount = m_iDataReceivedCount
                         Else
                             Application.DoEvents()
