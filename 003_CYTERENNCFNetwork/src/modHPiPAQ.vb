@@ -12,7 +12,6 @@ Public Module modHPiPAQ
     ''' </summary>
     Public Function IsHPiPAQ() As Boolean
         Dim hLibModule As Integer
-        Dim bRet As Boolean
         If m_bIsCheckHPiPAQ = False Then
             m_bIsHPiPAQ = False
             Try
@@ -29,8 +28,7 @@ Public Module modHPiPAQ
             Catch ex As Exception
             End Try
         End If
-        bRet = m_bIsHPiPAQ
-        Return bRet
+        Return m_bIsHPiPAQ
     End Function
 
     Public Enum iPAQPowerState
