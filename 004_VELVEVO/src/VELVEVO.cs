@@ -25,14 +25,12 @@ namespace VELVEVO
         //     [Output paramete] All TI cards UID,8 bytes less significant byte(LSB) is always
         //     first(The UID length is not included).
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693Inventory", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693Inventory(byte u8COMPort, byte u8Afi, byte u8MaskLen, [System.Runtime.InteropServices.In] ref byte pu8Mask, out byte pu8Dsfid, out byte pu8Uid);
         //
         // 参数:
         //   u8COMPort:
         //     Connectted PC's COM port.
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693StayQuiet", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693StayQuiet(byte u8COMPort);
         //
         // 参数:
@@ -49,7 +47,6 @@ namespace VELVEVO
         //     [Output parameter] The addess of memory for saving read data,memory size
         //     is u8BlockCount*4.
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693Read", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693Read(byte u8COMPort, byte u8BlockStart, byte u8BlockCount, out byte pu8Data);
         //
         // 参数:
@@ -62,7 +59,6 @@ namespace VELVEVO
         //   pu8Data:
         //     [Input parameter] The writed data,length is 4 bytes.
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693Write", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693Write(byte u8COMPort, byte u8Block, [System.Runtime.InteropServices.In] ref byte pu8Data);
         //
         // 参数:
@@ -72,7 +68,6 @@ namespace VELVEVO
         //   u8Block:
         //     Designated block address.
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693LockBlock", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693LockBlock(byte u8COMPort, byte u8Block);
         //
         // 参数:
@@ -82,7 +77,6 @@ namespace VELVEVO
         //   pcu8CardPassword:
         //     Designated the TI card's PASSWORD for killing operation.
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693Kill", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693Kill(byte u8COMPort, [System.Runtime.InteropServices.In] ref byte pcu8CardPassword);
         //
         // 参数:
@@ -98,7 +92,6 @@ namespace VELVEVO
         //   pcu8NewCardPassword:
         //     Designated the NEW PASSWORD.
         [System.Runtime.InteropServices.DllImport("VELVEVO.dll", EntryPoint = "TI_ISO15693WriteSingleBlockPwd", ExactSpelling = true, CharSet = System.Runtime.InteropServices.CharSet.Unicode, SetLastError = true)]
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.ForwardRef)]
         public static extern VELVEVO_RESULT ISO15693WriteSingleBlockPwd(byte u8COMPort, [System.Runtime.InteropServices.In] ref byte pcu8CardPassword, byte u8Block, [System.Runtime.InteropServices.In] ref byte pcu8NewCardPassword);
     }
 
