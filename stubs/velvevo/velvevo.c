@@ -1,5 +1,5 @@
 /* Stand-in for the maker's reader SDK, VELVEVO.dll (a Windows DLL that drives the reader): the
- * public entry points that the binding in 004_VELVEVO declares, built as libVELVEVO.so, which
+ * public entry points that the binding in src/VELVEVO declares, built as libVELVEVO.so, which
  * Mono finds for DllImport("VELVEVO.dll") on LD_LIBRARY_PATH. No radio and no crypto: a plain
  * model of one reader with one card of each kind in its field (a MIFARE One memory of 64 sectors
  * of 4 blocks, Ultralight pages, an ISO15693 tag, SR176 and SRIX4K chips, an ISO14443-4 card).
