@@ -441,10 +441,8 @@ Public Class GNetPlus
             Dim DBCP_Name7 As Char
         End Structure
 
-        Public Delegate Sub DeviceChangeEventHandler(ByVal szDevice As String, ByVal iAction As DeviceChangeConstants)
-        Public Event DeviceChange As DeviceChangeEventHandler
-        Public Delegate Sub WindowProcEventHandler(ByRef oMsg As Microsoft.WindowsCE.Forms.Message)
-        Public Event WindowProc As WindowProcEventHandler
+        Public Event DeviceChange(ByVal szDevice As String, ByVal iAction As DeviceChangeConstants)
+        Public Event WindowProc(ByRef oMsg As Microsoft.WindowsCE.Forms.Message)
 
         ''' <summary>
         ''' Raises DeviceChange for port arrival and removal, then WindowProc for every message.

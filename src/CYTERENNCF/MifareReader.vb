@@ -29,10 +29,8 @@ Public Class MifareReader
         MIFARE_OPT_DEC = &HC0
     End Enum
 
-    Public Delegate Sub OnReaderEventEventHandler(ByVal iReaderEvent As iReaderEventConstants)
-    Public Event OnReaderEvent As OnReaderEventEventHandler
-    Public Delegate Sub OnGNetPlusEventHandler(ByVal iEvent As Integer)
-    Public Event OnGNetPlus As OnGNetPlusEventHandler
+    Public Event OnReaderEvent(ByVal iReaderEvent As iReaderEventConstants)
+    Public Event OnGNetPlus(ByVal iEvent As Integer)
 
     ''' <summary>
     ''' The four reader codes are raised as OnReaderEvent. Every other code from the base class is
